@@ -153,7 +153,7 @@ using KangarooSolver;
 					}
 				}
 				else
-				{Message = null;}
+				{Message = null; Running = false;}
 				
 					DA.SetData(0, PS.GetIterations());
 					DA.SetDataList(1, PS.GetPositionsGH());

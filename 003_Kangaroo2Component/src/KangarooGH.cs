@@ -131,6 +131,7 @@ namespace Kangaroo2Component
 				Running = false;
 			}
 			else if (Goals.Count>0 && Running) PS.Step(Goals, Parallel, KE);
+			else Running = false;
 
 			DA.SetDataList(0, PS.GetPositionsGH());
 			DA.SetDataList(1, PS.GetOutput(Goals));

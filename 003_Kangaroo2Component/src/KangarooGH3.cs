@@ -145,7 +145,7 @@ using KangarooSolver;
 					}
 				}
 				else
-				{Message = null;}
+				{Message = null; Running = false;}
 				
 				DA.SetData(0, PS.GetIterations());
 				DA.SetDataList(1, PS.GetPositionsGH());
@@ -161,7 +161,7 @@ using KangarooSolver;
                 for (int i = 0; i < tree.PathCount; i++)
                 {
                     GH_Path p = tree.Paths[i];
-                    int nItems = tree.get_Branch(i).Count;//get number of items on branch
+                    int nItems = tree.get_Branch(i).Cast<object>().Count(x => x != null);//get number of goals on branch (nulls were skipped)
                     // Consumed entries are removed, so the next branch's slice always starts at
                     // index 0.
                     List<object> branchList = outgoo.GetRange(0, nItems);//get the appropriate subset out of flat result list

@@ -74,7 +74,7 @@ namespace Kangaroo2Component.GoalComponents
                     CoLinears[it] = new CoLinear(P, S);
                     CoLinears[it].PIndex = pi;
                 }
-                int listLength = Params.Input[0].VolatileDataCount;
+                int listLength = Params.Input[0].VolatileData.PathCount;
                 if (it + 1 == listLength) // Last iteration, anything left in the list is extra and should be removed
                 {
                     if (listLength < CoLinears.Count)
