@@ -66,6 +66,7 @@ namespace Rhino.Geometry
             }
             return true;
         }
+        public bool IsShort(double tolerance) { return GetLength() < tolerance; }
         public bool TryGetPolyline(out Polyline polyline) { polyline = new Polyline(m_pts); return m_pts.Length > 1; }
         public Curve DuplicateCurve() { return (Curve)Duplicate(); }
         public override GeometryBase Duplicate() { Curve c = (Curve)MemberwiseClone(); c.m_pts = (Point3d[])m_pts.Clone(); return c; }
@@ -106,5 +107,18 @@ namespace Rhino.Geometry
     {
         internal NurbsCurve(Point3d[] pts, Interval domain) { m_pts = (Point3d[])pts.Clone(); m_domain = domain; }
         public static NurbsCurve CreateFromLine(Line line) { return new NurbsCurve(new[] { line.From, line.To }, new Interval(0, line.Length)); }
+    }
+
+    /// <summary>A point-wise deformation of space; Morph moves a curve's vertices through MorphPoint.</summary>
+    public abstract partial class SpaceMorph
+    {
+        public abstract Point3d MorphPoint(Point3d point);
+        public bool Morph(GeometryBase geometry)
+        {
+            Curve c = geometry as Curve;
+            if (c == null) return false;
+            for (int i = 0; i < c.m_pts.Length; i++) c.m_pts[i] = MorphPoint(c.m_pts[i]);
+            return true;
+        }
     }
 }

@@ -155,6 +155,7 @@ namespace Rhino.Geometry
         public double Length { get { return From.DistanceTo(To); } }
         public Vector3d Direction { get { return To - From; } }
         public Vector3d UnitTangent { get { Vector3d d = Direction; d.Unitize(); return d; } }
+        public BoundingBox BoundingBox { get { return new BoundingBox(new[] { From, To }); } }
         public Point3d PointAt(double t) { return From + t * (To - From); }
         public double ClosestParameter(Point3d p)
         {

@@ -64,7 +64,9 @@ namespace Rhino.Geometry
                 pts.AddRange(Iso(0, Domain(1).ParameterAt(s), 8));
                 pts.AddRange(Iso(1, Domain(0).ParameterAt(s), 8));
             }
-            return Brep.IsPlanar(pts, tolerance);
+            Point3d a = pts[0], b = pts.OrderBy(q => -q.DistanceTo(a)).First();
+            Vector3d n = pts.Select(q => Vector3d.CrossProduct(b - a, q - a)).OrderBy(c => -c.Length).First();
+            return n.Unitize() && pts.All(q => Math.Abs((q - a) * n) <= tolerance);
         }
         public Brep ToBrep() { return Brep.FromSurface((Surface)Duplicate()); }
     }

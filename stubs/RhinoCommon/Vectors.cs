@@ -68,6 +68,7 @@ namespace Rhino.Geometry
         public void Transform(Transform x) { Point3d p = x * (Point3d)this; X = (float)p.X; Y = (float)p.Y; Z = (float)p.Z; }
         public static explicit operator Point3f(Point3d p) { return new Point3f((float)p.X, (float)p.Y, (float)p.Z); }
         public static Point3f operator +(Point3f a, Vector3f b) { return new Point3f(a.X + b.X, a.Y + b.Y, a.Z + b.Z); }
+        public static Point3d operator +(Point3f a, Vector3d b) { return new Point3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z); }
         public static Vector3f operator -(Point3f a, Point3f b) { return new Vector3f(a.X - b.X, a.Y - b.Y, a.Z - b.Z); }
         public static bool operator ==(Point3f a, Point3f b) { return a.X == b.X && a.Y == b.Y && a.Z == b.Z; }
         public static bool operator !=(Point3f a, Point3f b) { return !(a == b); }

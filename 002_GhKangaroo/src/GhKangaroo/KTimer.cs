@@ -38,8 +38,6 @@ namespace GhKangaroo
             pManager.AddBooleanParameter("Reset", "Reset", "Reset the Simulation", GH_ParamAccess.item , true);
             pManager.AddBooleanParameter("Play", "Play", "Input a Boolean value (True/False) to start the Timer", GH_ParamAccess.item , false );
             pManager.Register_IntegerParam("Timer Rate", "Rate", "Time interval (ms) to wait after the solution has been expired", 0);
-            // The handler is also attached in SolveInstance, so each solve adds one more
-            // subscription and one tick then runs the handler several times.
             myTimer.Tick += new EventHandler(TimerEventProcessor);
             
         }
@@ -51,7 +49,6 @@ namespace GhKangaroo
         
         protected override void SolveInstance(IGH_DataAccess DA)
         {
-            myTimer.Tick += new EventHandler(TimerEventProcessor);
             bool reset = true;
             DA.GetData(0, ref reset);
 

@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using Rhino;
 using Grasshopper.Kernel;
 using GhKangaroo.Properties;
 using System.Drawing;
@@ -287,7 +288,7 @@ namespace GhKangaroo
                     shift[p] += avg - M.Vertices[p];
 
                     shiftV = new Vector3d();
-                    shiftV = (-1.0 / ix) * shift[p];
+                    shiftV = (-1.0 / ix) * (avg - M.Vertices[p]);
 
                     for (int q = 0; q < cVertI.Length; q++)
                     {

@@ -90,11 +90,11 @@ namespace GhKangaroo
                         M3.Vertices.Add(0.5 * ((Point3d)M.Vertices[M.Faces[i].B] + (Point3d)M.Vertices[M.Faces[i].C]));
                         M3.Vertices.Add(0.5 * ((Point3d)M.Vertices[M.Faces[i].C] + (Point3d)M.Vertices[M.Faces[i].A]));
 
-                        // Repeating the first index as the fourth makes AddFace store a triangle.
-                        M3.Faces.AddFace(0, 3, 5, 0);
-                        M3.Faces.AddFace(3, 1, 4, 3);
-                        M3.Faces.AddFace(3, 4, 5, 3);
-                        M3.Faces.AddFace(5, 4, 2, 5);
+                        // Three indices make AddFace store a triangle (C == D).
+                        M3.Faces.AddFace(0, 3, 5);
+                        M3.Faces.AddFace(3, 1, 4);
+                        M3.Faces.AddFace(3, 4, 5);
+                        M3.Faces.AddFace(5, 4, 2);
 
                         M2.Append(M3);
 

@@ -1,7 +1,5 @@
 using System.Collections.Generic;
 
-using Kangaroo.DataStructures;
-using Kangaroo.Solvers;
 using Kangaroo.Joey;
 namespace Kangaroo.Joey
 {

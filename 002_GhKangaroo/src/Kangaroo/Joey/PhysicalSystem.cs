@@ -84,7 +84,7 @@ namespace Kangaroo.Joey
                     P.WeightSum += 10;
                     Vector3d Move = P.MoveSum / P.WeightSum;
                     P.Position -= P.VelocityGuess;
-                    P.VelocityGuess += Move;
+                    P.VelocityGuess = Move;
                 }
 
                 // Anchors are put back after each pass with zero velocity guess, so they stay

@@ -1,0 +1,117 @@
+using System.Collections.Generic;
+using System.Linq;
+using Plankton;
+using PlanktonGh;
+using Rhino.Geometry;
+using Xunit;
+using static GhKangaroo.Tests.MeshJobTests;
+
+namespace GhKangaroo.Tests
+{
+    public class MeshRuleTests
+    {
+        static Mesh Pass(Mesh start, double length, Mesh target = null, int passes = 1)
+        {
+            var c = Run(new ReMesh(), start, length, 0.1, 1.0, target ?? start.DuplicateMesh(), true);
+            c.Params.Input[5].SetPersistentData(false);
+            for (int i = 0; i < passes; i++) c.OnPingDocument().NewSolution(true);
+            return One<Mesh>(c, 0);
+        }
+
+        [Fact]
+        public void ReMesh_ResetSplitCollapseSwapRules()
+        {
+            Mesh quad = Grid(1, 1);
+            var c = Run(new ReMesh(), quad, 1.0, 0.1, 1.0, quad, true);
+            Assert.True(quad.Faces[0].IsQuad);
+            Assert.All(One<Mesh>(c, 0).Faces, f => Assert.True(f.IsTriangle));
+            c.Params.Input[5].SetPersistentData(false); c.OnPingDocument().NewSolution(true);
+            c.Params.Input[5].SetPersistentData(true); c.OnPingDocument().NewSolution(true);
+            Assert.Equal(0, One<int>(c, 1));
+
+            Assert.Equal(2, Pass(Grid(1, 1), 1.0).Faces.Count);
+
+            Mesh small = Grid(1, 1); small.Transform(Transform.Scale(Point3d.Origin, 0.4));
+            Assert.Equal(4, Pass(small, 1.0).Vertices.Count);
+
+            Mesh g = Grid(3, 3); g.Vertices[6] = new Point3f(1.6f, 1, 0);
+            Mesh r = Pass(g, 1.0);
+            Assert.Equal(15, r.Vertices.Count);
+            Assert.Equal(16, r.Faces.Count);
+            bool[] naked = r.GetNakedEdgePointStatus();
+            Assert.Equal(12, naked.Count(b => b));
+            Assert.All(r.Vertices.Where((v, i) => naked[i]), v => Assert.True(v.X % 1 == 0 && v.Y % 1 == 0));
+
+            var thin = new Mesh();
+            foreach (var p in new[] { new Point3d(-1, 0, 0), new Point3d(1, 0, 0), new Point3d(0, 0.3, 0), new Point3d(0, -0.3, 0) }) thin.Vertices.Add(p);
+            thin.Faces.AddFace(0, 1, 2); thin.Faces.AddFace(1, 0, 3);
+            Mesh s = Pass(thin, 2.0);
+            Assert.True(s.TopologyEdges.GetEdgeIndex(s.TopologyVertices.TopologyVertexIndex(2), s.TopologyVertices.TopologyVertexIndex(3)) >= 0);
+            Assert.Equal(-1, s.TopologyEdges.GetEdgeIndex(0, 1));
+        }
+
+        [Fact]
+        public void Checkerboard_EachSeparatePieceStartsAtOne()
+        {
+            Mesh m = Grid(2, 1), far = Grid(1, 1);
+            far.Transform(Transform.Translation(new Vector3d(10, 10, 0)));
+            m.Append(far);
+            Assert.Equal(new[] { 1, 0, 1 }, Out<int>(Run(new Checkerboard(), m), 0));
+        }
+
+        [Fact]
+        public void Unroller_FactorLimitsTheSteps()
+        {
+            Mesh folded = Grid(3, 1, (i, j) => i % 2);
+            Point3f[] none = One<Mesh>(Run(new Unroller(), folded.DuplicateMesh(), 0.0), 0).Vertices.ToArray();
+            Assert.Equal(folded.Vertices.ToArray(), none);
+            Mesh half = One<Mesh>(Run(new Unroller(), folded.DuplicateMesh(), 0.3), 0);
+            Mesh full = One<Mesh>(Run(new Unroller(), folded.DuplicateMesh(), 1.0), 0);
+            Assert.NotEqual(half.Vertices.ToArray(), none);
+            Assert.NotEqual(half.Vertices.ToArray(), full.Vertices.ToArray());
+            for (int e = 0; e < folded.TopologyEdges.Count; e++) Assert.Equal(folded.TopologyEdges.EdgeLine(e).Length, half.TopologyEdges.EdgeLine(e).Length, 4);
+        }
+
+        [Fact]
+        public void Refine_LevelZeroKeepsFacesAddsNormals()
+        {
+            Mesh m = One<Mesh>(Run(new Refine(), Grid(1, 1), 0), 0);
+            Assert.Equal(1, m.Faces.Count);
+            Assert.Equal(4, m.Normals.Count);
+        }
+
+        [Fact]
+        public void HalfEdges_FollowTopologyAndLinkTheBoundary()
+        {
+            Mesh g = Grid(2, 2);
+            g.Faces.SetFace(3, 4, 7, 8, 5);
+            PlanktonMesh p = RhinoSupport.ToPlanktonMesh(g);
+            Assert.Equal(g.TopologyVertices.Count, p.Vertices.Count);
+            Assert.Equal(2 * g.TopologyEdges.Count, p.Halfedges.Count);
+            for (int k = 0; k < g.TopologyEdges.Count; k++)
+            {
+                Assert.Equal(g.TopologyEdges.GetTopologyVertices(k).I, p.Halfedges[2 * k].StartVertex);
+                Assert.Equal(g.TopologyEdges.GetTopologyVertices(k).J, p.Halfedges.EndVertex(2 * k));
+                Assert.Equal(g.TopologyEdges.GetConnectedFaces(k).Length == 1, p.Halfedges.IsBoundary(2 * k));
+            }
+            for (int f = 0; f < p.Faces.Count; f++)
+            {
+                int[] hs = p.Faces.GetHalfedges(f);
+                Assert.Equal(4, hs.Length);
+                Assert.All(hs, h => Assert.Equal(f, p.Halfedges[h].AdjacentFace));
+            }
+            int start = Enumerable.Range(0, p.Halfedges.Count).First(h => p.Halfedges[h].AdjacentFace < 0), n = 0;
+            var seen = new List<int>();
+            for (int h = start; seen.Count == 0 || h != start; h = p.Halfedges[h].NextHalfedge)
+            {
+                Assert.Equal(-1, p.Halfedges[h].AdjacentFace);
+                Assert.Equal(p.Halfedges.EndVertex(h), p.Halfedges[p.Halfedges[h].NextHalfedge].StartVertex);
+                Assert.Equal(h, p.Halfedges[p.Halfedges[h].NextHalfedge].PrevHalfedge);
+                seen.Add(h); Assert.True(++n <= 8);
+            }
+            Assert.Equal(8, seen.Count);
+            Assert.False(p.Vertices.IsBoundary(4));
+            Assert.Equal(new[] { 1, 3, 5, 7 }, p.Vertices.GetVertexNeighbours(4).OrderBy(v => v));
+        }
+    }
+}
