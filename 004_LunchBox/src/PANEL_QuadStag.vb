@@ -50,7 +50,7 @@ Public Class PANEL_QuadStag
         ' Transposing swaps the parameter directions. After this line, uDiv counts along the input
         ' surface's V direction and vDiv along its U direction. Both domains are already 0..1, so
         ' the mapping below still spans the whole surface.
-        Srf.Transpose()
+        Srf = Srf.Transpose()
 
         Dim Panels As New List(Of NurbsSurface)
         Dim UMap As Double = 1 / uDiv

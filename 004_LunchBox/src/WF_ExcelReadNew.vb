@@ -16,6 +16,8 @@ Public Class WF_ExcelReadNew
     ''' successful read and a failed read keeps the previous table.
     ''' </summary>
     Dim _datatable As DataTable
+    Dim _chartTheme As String = "Bright Pastel"
+    Dim _chartType As String = "Column"
 
     Public Sub New()
         MyBase.New("Excel Reader", "ExcelRead", "Reads an open Excel file.", "LunchBox", "Workflow")
@@ -45,6 +47,7 @@ Public Class WF_ExcelReadNew
     Public Overrides Function AppendMenuItems(ByVal menu As System.Windows.Forms.ToolStripDropDown) As Boolean
         ' The menu entry opens a modal preview of whatever _datatable holds at click time.
         Menu_AppendItem(menu, "Preview Excel Data...", AddressOf Menu_Datagrid)
+        Menu_AppendItem(menu, "Chart...", AddressOf Menu_Chart)
         Return True
     End Function
 
@@ -55,6 +58,14 @@ Public Class WF_ExcelReadNew
 
         'SHOW DATAGRID
         form.ShowDialog()
+    End Sub
+
+    ''' <summary>Opens the chart of the table with the last theme and type chosen, and keeps the ones it hands back.</summary>
+    Private Sub Menu_Chart(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim form As New form_Chart(_datatable, _chartTheme, _chartType)
+        form.ShowDialog()
+        _chartTheme = form._theme
+        _chartType = form._type
     End Sub
 
     Protected Overrides Sub RegisterInputParams(pManager As GH_Component.GH_InputParamManager)

@@ -17,6 +17,8 @@ Public Class WF_ExcelWriteNew
     ''' written.
     ''' </summary>
     Dim _datatable As DataTable
+    Dim _chartTheme As String = "Bright Pastel"
+    Dim _chartType As String = "Column"
 
     Public Sub New()
         MyBase.New("Excel Write", "ExcelWrite", "Write to an open Excel file.", "LunchBox", "Workflow")
@@ -43,6 +45,7 @@ Public Class WF_ExcelWriteNew
     'METHOD TO ADD BUTTON TO READORT COMPONENT RIGH CLICK MENU
     Public Overrides Function AppendMenuItems(ByVal menu As System.Windows.Forms.ToolStripDropDown) As Boolean
         Menu_AppendItem(menu, "Preview Excel Data...", AddressOf Menu_Datagrid)
+        Menu_AppendItem(menu, "Chart...", AddressOf Menu_Chart)
         Return True
     End Function
 
@@ -53,6 +56,14 @@ Public Class WF_ExcelWriteNew
 
         'SHOW DATAGRID
         form.ShowDialog()
+    End Sub
+
+    ''' <summary>Opens the chart of the table with the last theme and type chosen, and keeps the ones it hands back.</summary>
+    Private Sub Menu_Chart(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim form As New form_Chart(_datatable, _chartTheme, _chartType)
+        form.ShowDialog()
+        _chartTheme = form._theme
+        _chartType = form._type
     End Sub
 
     Protected Overrides Sub RegisterInputParams(pManager As GH_Component.GH_InputParamManager)

@@ -128,7 +128,7 @@ Public Class WF_LayerReference
                                     Next
                                 Next
                             Else
-                                geoUserStrings.Add(Nothing)
+                                geoUserStrings.Add(Nothing, New GH_Path(i, counter))
                             End If
 
                             ' Geometry, ID and name are added together under the same path, so

@@ -55,4 +55,53 @@ Public Class WF_Save
 
     Protected Overrides Sub RegisterOutputParams(pManager As GH_Component.GH_OutputParamManager)
     End Sub
+
+    ''' <summary>
+    ''' While Bake is True, adds the objects to the active document on the layer (made with the layer
+    ''' colour when missing) with the name and colour, exports exactly those to Dir\File, then removes them.
+    ''' </summary>
+    Protected Overrides Sub SolveInstance(DA As IGH_DataAccess)
+        Dim bake As Boolean = False
+        Dim fileDir As String = Nothing
+        Dim fileName As String = Nothing
+        Dim objs As New List(Of Rhino.Geometry.GeometryBase)
+        Dim layerName As String = Nothing
+        Dim objName As String = Nothing
+        Dim objColor As System.Drawing.Color
+        Dim layerColor As System.Drawing.Color
+        DA.GetData(0, bake)
+        DA.GetData(1, fileDir)
+        DA.GetData(2, fileName)
+        DA.GetDataList(3, objs)
+        DA.GetData(4, layerName)
+        DA.GetData(5, objName)
+        DA.GetData(6, objColor)
+        DA.GetData(7, layerColor)
+
+        If bake = True Then
+            Dim doc As Rhino.RhinoDoc = Rhino.RhinoDoc.ActiveDoc
+            Dim layerIndex As Integer = doc.Layers.Find(layerName, True)
+            If layerIndex < 0 Then layerIndex = doc.Layers.Add(layerName, layerColor)
+
+            Dim att As New Rhino.DocObjects.ObjectAttributes
+            att.LayerIndex = layerIndex
+            att.Name = objName
+            att.ObjectColor = objColor
+            att.ColorSource = Rhino.DocObjects.ObjectColorSource.ColorFromObject
+
+            Dim ids As New List(Of Guid)
+            For Each obj As Rhino.Geometry.GeometryBase In objs
+                ids.Add(doc.Objects.Add(obj, att))
+            Next
+
+            doc.Objects.UnselectAll()
+            For Each id As Guid In ids
+                doc.Objects.Select(id, True)
+            Next
+            doc.ExportSelected(System.IO.Path.Combine(fileDir, fileName))
+            For Each id As Guid In ids
+                doc.Objects.Delete(id, True)
+            Next
+        End If
+    End Sub
 End Class
