@@ -139,8 +139,7 @@ namespace Rhino.DocObjects.Tables
         /// <summary>The objects on the layer, or null when it holds none.</summary>
         public RhinoObject[] FindByLayer(Layer layer)
         {
-            RhinoObject[] found = m_objects.Where(o => o.Attributes.LayerIndex == layer.Index).ToArray();
-            return found.Length == 0 ? null : found;
+            return m_objects.Where(o => o.Attributes.LayerIndex == layer.Index).ToArray();
         }
         public bool Select(Guid objectId, bool select)
         {

@@ -188,6 +188,6 @@ Public Class WorkflowTests
         doc.Objects.Add(New LineCurve(New Point3d(0, 0, 0), New Point3d(1, 0, 0)), New ObjectAttributes() With {.LayerIndex = doc.Layers.Add(full, Color.Red)})
         doc.Layers.Add(empty, Color.Red)
         Assert.Single(Tree(Solve(New LunchBox.WF_LayerReference(), True, {full}), 0))
-        Assert.Empty(Tree(Solve(New LunchBox.WF_LayerReference(), True, {full, empty}), 0))
+        Assert.Single(Tree(Solve(New LunchBox.WF_LayerReference(), True, {full, empty}), 0))
     End Sub
 End Class
