@@ -2,7 +2,11 @@
 // folder through the component server, lists each library and its components, then builds and solves
 // one small definition and prints the outputs.
 using System;
+using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
 using Grasshopper;
 using Grasshopper.Kernel;
 using Grasshopper.Kernel.Parameters;
@@ -53,7 +57,24 @@ namespace Example
             foreach (GH_ActiveObject o in new GH_ActiveObject[] { anchor, clamp, solver })
                 foreach (GH_RuntimeMessageLevel level in new[] { GH_RuntimeMessageLevel.Warning, GH_RuntimeMessageLevel.Error })
                     foreach (string m in o.RuntimeMessages(level)) Console.WriteLine("{0} {1}: {2}", o.Name, level, m);
+            if (Environment.GetEnvironmentVariable("GALLALIO_SERVER") != null) RunUpdater();
             return solver.RuntimeMessageLevel == GH_RuntimeMessageLevel.Error ? 1 : 0;
+        }
+
+        // Part 001: with GALLALIO_SERVER pointing at the update server, opening the editor lets the installer's
+        // background check run; the host pumps its window messages until the check has hooked the clean-up on
+        // closing, lists the user objects installed, then closes.
+        static void RunUpdater()
+        {
+            Rhino.RhinoApp.Install();
+            Instances.DocumentEditor = new Grasshopper.GUI.GH_DocumentEditor();
+            var closing = typeof(Rhino.RhinoApp).GetField("Closing", BindingFlags.NonPublic | BindingFlags.Static);
+            for (int i = 0; i < 1200 && closing.GetValue(null) == null; i++) { Application.DoEvents(); Thread.Sleep(50); }
+            Console.WriteLine();
+            Console.WriteLine("User objects: " + string.Join(", ", Directory.GetFiles(Folders.DefaultUserObjectFolder, "*", SearchOption.AllDirectories)
+                .Select(f => f.Substring(Folders.DefaultUserObjectFolder.Length))));
+            Rhino.RhinoApp.Exit();
+            Instances.DocumentEditor.Dispose();
         }
 
         static GH_Component Create(string name)

@@ -9,7 +9,7 @@ namespace gallaLio
     public static class API
     {
         /* API */
-        private static string baseURI = "http://updates.example/downloads/xml/";
+        private static string baseURI = Environment.GetEnvironmentVariable("GALLALIO_SERVER") ?? "http://updates.example/downloads/xml/";
         private static int lastPercentage = 0;
 
         static XmlDocument doRequest(string url)

@@ -536,7 +536,7 @@ namespace gallaLio
                 Debug.Out("MoveDirectory " + sourceInstaller + " >>> " + targetInstaller);
                 MoveDirectory(sourceInstaller, targetInstaller);
 
-                string[] uos = getUO(objectsDir + Path.GetFileName(installDir));
+                string[] uos = getUO(objectsDir + Path.GetFileName(installerDir));
 
                 // Remove relocated .ghuser files from the user object folder
                 foreach (string uoo in uos)

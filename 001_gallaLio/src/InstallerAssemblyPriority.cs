@@ -123,7 +123,7 @@ namespace gallaLio
 
             try
             {
-                using (Image img = Image.FromFile(path))
+                using (Image img = Image.FromStream(new MemoryStream(File.ReadAllBytes(path))))
                 {
                     if (img.Width > 0 && img.Height > 0)
                     {

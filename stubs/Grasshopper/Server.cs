@@ -20,8 +20,18 @@ namespace Grasshopper.Kernel
         public virtual string AuthorName { get { return string.Empty; } }
         public virtual string AuthorContact { get { return string.Empty; } }
         public virtual Guid Id { get { return Guid.Empty; } }
-        public Assembly Assembly { get { return GetType().Assembly; } }
+        public virtual Assembly Assembly { get { return GetType().Assembly; } }
         public string Location { get; internal set; }
+    }
+
+    /// <summary>The host's own entry for a plug-in file that holds no library info: named after its assembly.</summary>
+    sealed class GH_DefaultAssemblyInfo : GH_AssemblyInfo
+    {
+        readonly Assembly m_asm;
+        internal GH_DefaultAssemblyInfo(Assembly asm) { m_asm = asm; }
+        public override Assembly Assembly { get { return m_asm; } }
+        public override string Name { get { return m_asm.GetName().Name; } }
+        public override string Version { get { return m_asm.GetName().Version.ToString(); } }
     }
 
     public abstract partial class GH_AssemblyPriority
@@ -80,7 +90,7 @@ namespace Grasshopper.Kernel
         public void AddCategoryShortName(string category, string shortName) { m_categoryShort[category] = shortName; }
         public void AddCategorySymbolName(string category, char symbol) { m_categorySymbol[category] = symbol; }
 
-        /// <summary>Loads every .dll/.gha in the folder that holds a GH_AssemblyInfo; returns how many were loaded.</summary>
+        /// <summary>Loads every .dll/.gha in the folder that holds plug-in types (library info, priority loaders or objects); returns how many were loaded.</summary>
         public int LoadFolder(string folder)
         {
             return Directory.GetFiles(folder).Where(f => f.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) || f.EndsWith(".gha", StringComparison.OrdinalIgnoreCase))
@@ -95,10 +105,11 @@ namespace Grasshopper.Kernel
             try { asm = Assembly.LoadFrom(path); types = asm.GetExportedTypes(); }
             catch (Exception) { return false; }
             Type infoType = types.FirstOrDefault(t => typeof(GH_AssemblyInfo).IsAssignableFrom(t) && !t.IsAbstract);
-            if (infoType == null || m_libraries.Any(l => l.Assembly == asm)) return false;
+            bool plugin = infoType != null || types.Any(t => !t.IsAbstract && (typeof(GH_AssemblyPriority).IsAssignableFrom(t) || typeof(GH_DocumentObject).IsAssignableFrom(t)));
+            if (!plugin || asm == typeof(GH_AssemblyInfo).Assembly || m_libraries.Any(l => l.Assembly == asm)) return false;
             foreach (Type t in types.Where(t => typeof(GH_AssemblyPriority).IsAssignableFrom(t) && !t.IsAbstract))
                 if (((GH_AssemblyPriority)Activator.CreateInstance(t)).PriorityLoad() == GH_LoadingInstruction.Abort) return false;
-            var info = (GH_AssemblyInfo)Activator.CreateInstance(infoType);
+            var info = infoType != null ? (GH_AssemblyInfo)Activator.CreateInstance(infoType) : new GH_DefaultAssemblyInfo(asm);
             info.Location = Path.GetFullPath(path);
             m_libraries.Add(info);
             foreach (Type t in types.Where(t => typeof(GH_DocumentObject).IsAssignableFrom(t) && !t.IsAbstract && t.GetConstructor(Type.EmptyTypes) != null))
