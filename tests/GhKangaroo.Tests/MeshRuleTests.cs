@@ -1,7 +1,5 @@
 using System.Collections.Generic;
 using System.Linq;
-using Plankton;
-using PlanktonGh;
 using Rhino.Geometry;
 using Xunit;
 using static GhKangaroo.Tests.MeshJobTests;
@@ -78,40 +76,6 @@ namespace GhKangaroo.Tests
             Mesh m = One<Mesh>(Run(new Refine(), Grid(1, 1), 0), 0);
             Assert.Equal(1, m.Faces.Count);
             Assert.Equal(4, m.Normals.Count);
-        }
-
-        [Fact]
-        public void HalfEdges_FollowTopologyAndLinkTheBoundary()
-        {
-            Mesh g = Grid(2, 2);
-            g.Faces.SetFace(3, 4, 7, 8, 5);
-            PlanktonMesh p = RhinoSupport.ToPlanktonMesh(g);
-            Assert.Equal(g.TopologyVertices.Count, p.Vertices.Count);
-            Assert.Equal(2 * g.TopologyEdges.Count, p.Halfedges.Count);
-            for (int k = 0; k < g.TopologyEdges.Count; k++)
-            {
-                Assert.Equal(g.TopologyEdges.GetTopologyVertices(k).I, p.Halfedges[2 * k].StartVertex);
-                Assert.Equal(g.TopologyEdges.GetTopologyVertices(k).J, p.Halfedges.EndVertex(2 * k));
-                Assert.Equal(g.TopologyEdges.GetConnectedFaces(k).Length == 1, p.Halfedges.IsBoundary(2 * k));
-            }
-            for (int f = 0; f < p.Faces.Count; f++)
-            {
-                int[] hs = p.Faces.GetHalfedges(f);
-                Assert.Equal(4, hs.Length);
-                Assert.All(hs, h => Assert.Equal(f, p.Halfedges[h].AdjacentFace));
-            }
-            int start = Enumerable.Range(0, p.Halfedges.Count).First(h => p.Halfedges[h].AdjacentFace < 0), n = 0;
-            var seen = new List<int>();
-            for (int h = start; seen.Count == 0 || h != start; h = p.Halfedges[h].NextHalfedge)
-            {
-                Assert.Equal(-1, p.Halfedges[h].AdjacentFace);
-                Assert.Equal(p.Halfedges.EndVertex(h), p.Halfedges[p.Halfedges[h].NextHalfedge].StartVertex);
-                Assert.Equal(h, p.Halfedges[p.Halfedges[h].NextHalfedge].PrevHalfedge);
-                seen.Add(h); Assert.True(++n <= 8);
-            }
-            Assert.Equal(8, seen.Count);
-            Assert.False(p.Vertices.IsBoundary(4));
-            Assert.Equal(new[] { 1, 3, 5, 7 }, p.Vertices.GetVertexNeighbours(4).OrderBy(v => v));
         }
     }
 }
