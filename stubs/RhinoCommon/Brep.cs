@@ -38,11 +38,7 @@ namespace Rhino.Geometry
                 s.Iso(0, v.T1, s.Segments(0)).Reverse().ToArray(), s.Iso(1, u.T0, s.Segments(1)).Reverse().ToArray()
             };
             foreach (Point3d[] side in sides)
-            {
-                double l = 0;
-                for (int i = 1; i < side.Length; i++) l += side[i - 1].DistanceTo(side[i]);
-                if (l > 1e-9) b.AddEdge(side);
-            }
+                if (Curve.Length(side) > 1e-9) b.AddEdge(side);
             return b;
         }
 
@@ -171,11 +167,13 @@ namespace Rhino.Geometry
             if (m_srf == null) { yield return m_loop; yield break; }
             int nu = m_srf.Segments(0), nv = m_srf.Segments(1);
             Interval du = m_srf.Domain(0), dv = m_srf.Domain(1);
-            Func<int, int, Point3d> P = (i, j) => m_srf.PointAt(du.ParameterAt((double)i / nu), dv.ParameterAt((double)j / nv));
+            Point3d[,] grid = new Point3d[nu + 1, nv + 1];
+            for (int i = 0; i <= nu; i++)
+                for (int j = 0; j <= nv; j++) grid[i, j] = m_srf.PointAt(du.ParameterAt((double)i / nu), dv.ParameterAt((double)j / nv));
             for (int i = 0; i < nu; i++)
                 for (int j = 0; j < nv; j++)
                 {
-                    Point3d a = P(i, j), b = P(i + 1, j), c = P(i + 1, j + 1), d = P(i, j + 1);
+                    Point3d a = grid[i, j], b = grid[i + 1, j], c = grid[i + 1, j + 1], d = grid[i, j + 1];
                     if (Vector3d.CrossProduct(b - a, c - a).Length > 1e-12) yield return new[] { a, b, c };
                     if (Vector3d.CrossProduct(c - a, d - a).Length > 1e-12) yield return new[] { a, c, d };
                 }

@@ -9,9 +9,6 @@ namespace Rhino.Geometry
     public abstract partial class GeometryBase
     {
         public abstract bool Transform(Transform xform);
-        public bool Translate(Vector3d v) { return Transform(Geometry.Transform.Translation(v)); }
-        public bool Rotate(double angle, Vector3d axis, Point3d center) { return Transform(Geometry.Transform.Rotation(angle, axis, center)); }
-        public bool Scale(double factor) { return Transform(Geometry.Transform.Scale(Point3d.Origin, factor)); }
         public virtual GeometryBase Duplicate() { return (GeometryBase)MemberwiseClone(); }
         public abstract BoundingBox GetBoundingBox(bool accurate);
         public virtual bool IsValid { get { return true; } }
@@ -24,7 +21,6 @@ namespace Rhino.Geometry
         internal Interval m_domain = new Interval(0, 1);
 
         public Interval Domain { get { return m_domain; } set { m_domain = value; } }
-        public virtual int Degree { get { return 1; } }
         public override bool IsValid { get { return m_pts.Length > 1; } }
         public bool IsClosed { get { return m_pts.Length > 2 && m_pts[0].DistanceTo(m_pts[m_pts.Length - 1]) < RhinoMath.ZeroTolerance; } }
         public Point3d PointAtStart { get { return m_pts.Length > 0 ? m_pts[0] : Point3d.Unset; } }
@@ -40,16 +36,12 @@ namespace Rhino.Geometry
             int i = Math.Max(0, Math.Min(m_pts.Length - 2, (int)Math.Floor(u)));
             return new Line(m_pts[i], m_pts[i + 1]).PointAt(u - i);
         }
-        public Vector3d TangentAt(double t)
-        {
-            if (m_pts.Length < 2) return Vector3d.Zero;
-            int i = Math.Max(0, Math.Min(m_pts.Length - 2, (int)Math.Floor(Local(t))));
-            Vector3d d = m_pts[i + 1] - m_pts[i]; d.Unitize(); return d;
-        }
-        public double GetLength()
+        public double GetLength() { return Length(m_pts); }
+        /// <summary>The length of the polyline through the points.</summary>
+        internal static double Length(IList<Point3d> p)
         {
             double s = 0;
-            for (int i = 1; i < m_pts.Length; i++) s += m_pts[i - 1].DistanceTo(m_pts[i]);
+            for (int i = 1; i < p.Count; i++) s += p[i - 1].DistanceTo(p[i]);
             return s;
         }
         public bool ClosestPoint(Point3d p, out double t)
@@ -76,7 +68,6 @@ namespace Rhino.Geometry
             return true;
         }
         public override BoundingBox GetBoundingBox(bool accurate) { return new BoundingBox(m_pts); }
-        public NurbsCurve ToNurbsCurve() { return new NurbsCurve(m_pts, m_domain); }
 
         /// <summary>Degree 1 gives the polyline through the points; higher degrees are not provided by the stand-in.</summary>
         public static Curve CreateInterpolatedCurve(IEnumerable<Point3d> points, int degree)
@@ -88,19 +79,14 @@ namespace Rhino.Geometry
 
     public partial class LineCurve : Curve
     {
-        public LineCurve() : this(new Line(Point3d.Origin, Point3d.Origin)) { }
         public LineCurve(Line line) { m_pts = new[] { line.From, line.To }; m_domain = new Interval(0, line.Length); }
         public LineCurve(Point3d from, Point3d to) : this(new Line(from, to)) { }
-        public Line Line { get { return new Line(m_pts[0], m_pts[1]); } }
     }
 
     public partial class PolylineCurve : Curve
     {
-        public PolylineCurve() { }
         public PolylineCurve(IEnumerable<Point3d> points) { m_pts = points.ToArray(); m_domain = new Interval(0, Math.Max(1, m_pts.Length - 1)); }
         public int PointCount { get { return m_pts.Length; } }
-        public Point3d Point(int i) { return m_pts[i]; }
-        public Polyline ToPolyline() { return new Polyline(m_pts); }
     }
 
     public partial class NurbsCurve : Curve

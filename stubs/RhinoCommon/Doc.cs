@@ -18,7 +18,6 @@ namespace Rhino
         static RhinoDoc s_active = new RhinoDoc();
         public static RhinoDoc ActiveDoc { get { return s_active; } }
         public double ModelAbsoluteTolerance { get; set; } = 0.001;
-        public double ModelAngleToleranceRadians { get; set; } = Math.PI / 180.0;
         public LayerTable Layers { get; } = new LayerTable();
         public ObjectTable Objects { get; } = new ObjectTable();
 
@@ -56,8 +55,6 @@ namespace Rhino
             return true;
         }
         public static void WriteLine(string message) { Console.WriteLine(message); }
-        public static void WriteLine(string format, params object[] args) { Console.WriteLine(format, args); }
-        public static void Write(string message) { Console.Write(message); }
     }
 }
 
@@ -72,7 +69,6 @@ namespace Rhino.DocObjects
         public ObjectColorSource ColorSource { get; set; }
         public int UserStringCount { get { return m_strings.Count; } }
         public bool SetUserString(string key, string value) { m_strings[key] = value; return true; }
-        public string GetUserString(string key) { return m_strings[key]; }
         public NameValueCollection GetUserStrings() { return new NameValueCollection(m_strings); }
         public ObjectAttributes Duplicate() { ObjectAttributes a = (ObjectAttributes)MemberwiseClone(); a.m_strings = GetUserStrings(); return a; }
     }
@@ -105,7 +101,6 @@ namespace Rhino.DocObjects.Tables
     {
         readonly List<Layer> m_layers = new List<Layer>();
         internal LayerTable() { Add("Default", Color.Black); }
-        public int Count { get { return m_layers.Count; } }
         public Layer this[int index] { get { return m_layers[index]; } }
         /// <summary>Index of the layer with this name (case-insensitive), or -1.</summary>
         public int Find(string layerName, bool ignoreDeletedLayers)
@@ -136,7 +131,7 @@ namespace Rhino.DocObjects.Tables
             return o.Id;
         }
         public RhinoObject Find(Guid objectId) { return m_objects.FirstOrDefault(o => o.Id == objectId); }
-        /// <summary>The objects on the layer, or null when it holds none.</summary>
+        /// <summary>The objects on the layer; an empty array when it holds none.</summary>
         public RhinoObject[] FindByLayer(Layer layer)
         {
             return m_objects.Where(o => o.Attributes.LayerIndex == layer.Index).ToArray();
@@ -155,18 +150,9 @@ namespace Rhino.DocObjects.Tables
 
 namespace Rhino.Display
 {
-    /// <summary>Display colours; nothing is rendered by the stand-in.</summary>
-    public static partial class ColorConverters { }
-
     /// <summary>A viewport's drawing pipeline; the stand-in draws nothing.</summary>
     public partial class DisplayPipeline
     {
         public void DrawArrow(Rhino.Geometry.Line line, System.Drawing.Color color) { }
     }
-}
-
-namespace Rhino.Geometry.Collections
-{
-    /// <summary>Holds the mesh list types (other stand-in files).</summary>
-    public static partial class CollectionsNamespace { }
 }

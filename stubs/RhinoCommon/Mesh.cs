@@ -58,8 +58,9 @@ namespace Rhino.Geometry
         internal void Refresh(bool normals, bool faceNormals)
         {
             Changed();
-            if (faceNormals || normals) FaceNormals.ComputeFaceNormals(); else m_fn.Clear();
-            if (normals) Normals.ComputeNormals(); else m_n.Clear();
+            Vector3d[] fn = faceNormals || normals ? FaceNormalVectors() : null;
+            if (fn != null) FaceNormals.Store(fn); else m_fn.Clear();
+            if (normals) Normals.ComputeNormals(fn); else m_n.Clear();
         }
 
         public Mesh DuplicateMesh()
@@ -216,6 +217,13 @@ namespace Rhino.Geometry
             n.Unitize();
             return n;
         }
+        /// <summary>FaceNormal of every face, in face order.</summary>
+        internal Vector3d[] FaceNormalVectors()
+        {
+            Vector3d[] n = new Vector3d[m_f.Count];
+            for (int i = 0; i < n.Length; i++) n[i] = FaceNormal(m_f[i]);
+            return n;
+        }
 
         static void ClosestOnTriangle(Point3d p, Point3d a, Point3d b, Point3d c, out Point3d r, out double[] w)
         {
@@ -244,7 +252,8 @@ namespace Rhino.Geometry
         /// <summary>Key that groups vertices at exactly the same location (0 and -0 alike).</summary>
         internal static (float, float, float) Key(Point3f p) { return (p.X == 0 ? 0f : p.X, p.Y == 0 ? 0f : p.Y, p.Z == 0 ? 0f : p.Z); }
 
-        /// <summary>Replaces vertex indices by map[i] (or removes vertices where keep is false), then renumbers.</summary>
+        /// <summary>Moves vertex i (and its normal) to index map[i], removing it where map[i] is negative (where several
+        /// share an index, the lowest-numbered is kept), and renumbers the faces to match.</summary>
         internal void Renumber(int[] map, int newCount)
         {
             bool n = m_n.Count == m_v.Count;

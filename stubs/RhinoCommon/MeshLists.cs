@@ -122,14 +122,13 @@ namespace Rhino.Geometry.Collections
         public Vector3f this[int index] { get { return m.m_n[index]; } }
 
         /// <summary>Each vertex normal is the unit mean of the normals of the faces using the vertex.</summary>
-        public bool ComputeNormals()
+        public bool ComputeNormals() { return ComputeNormals(m.FaceNormalVectors()); }
+        /// <summary>As above, from the face normals already computed (Mesh.FaceNormalVectors).</summary>
+        internal bool ComputeNormals(Vector3d[] faceNormals)
         {
             var s = new Vector3d[m.m_v.Count];
-            foreach (MeshFace f in m.m_f)
-            {
-                Vector3d n = m.FaceNormal(f);
-                foreach (int v in f.Corners.Distinct()) s[v] += n;
-            }
+            for (int i = 0; i < m.m_f.Count; i++)
+                foreach (int v in m.m_f[i].Corners.Distinct()) s[v] += faceNormals[i];
             m.m_n = s.Select(v => { v.Unitize(); return (Vector3f)v; }).ToList();
             return true;
         }
@@ -139,9 +138,10 @@ namespace Rhino.Geometry.Collections
     {
         readonly Mesh m;
         internal MeshFaceNormalList(Mesh mesh) { m = mesh; }
-        public int Count { get { return m.m_fn.Count; } }
         public Vector3f this[int index] { get { return m.m_fn[index]; } }
-        public bool ComputeFaceNormals() { m.m_fn = m.m_f.Select(f => (Vector3f)m.FaceNormal(f)).ToList(); return true; }
+        public bool ComputeFaceNormals() { Store(m.FaceNormalVectors()); return true; }
+        /// <summary>Keeps the face normals (Mesh.FaceNormalVectors) in single precision.</summary>
+        internal void Store(Vector3d[] faceNormals) { m.m_fn = faceNormals.Select(n => (Vector3f)n).ToList(); }
     }
 
     /// <summary>Topology vertices: mesh vertices grouped by location, numbered in order of first mesh vertex.</summary>
@@ -253,7 +253,6 @@ namespace Rhino.Geometry.Collections
                 if (c.Count >= 3) faces.Add(MeshFace.From(c));
             }
             m.m_f = faces;
-            m.Changed();
             m.Vertices.CullUnused();
             m.Refresh(n, fn);
             return true;

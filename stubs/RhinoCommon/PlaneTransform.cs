@@ -20,33 +20,9 @@ namespace Rhino.Geometry
             YAxis = yDirection - (yDirection * XAxis) * XAxis; YAxis.Unitize();
             ZAxis = Vector3d.CrossProduct(XAxis, YAxis); ZAxis.Unitize();
         }
-        public Plane(Point3d origin, Point3d xPoint, Point3d yPoint) : this(origin, xPoint - origin, yPoint - origin) { }
-        public Plane(Plane other) { this = other; }
         public static Plane WorldXY { get { return new Plane(Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis); } }
-        public static Plane WorldYZ { get { return new Plane(Point3d.Origin, Vector3d.YAxis, Vector3d.ZAxis); } }
-        public static Plane WorldZX { get { return new Plane(Point3d.Origin, Vector3d.ZAxis, Vector3d.XAxis); } }
-        public static Plane Unset { get { return new Plane { Origin = Point3d.Unset, XAxis = Vector3d.Unset, YAxis = Vector3d.Unset, ZAxis = Vector3d.Unset }; } }
-        public Vector3d Normal { get { return ZAxis; } }
         public bool IsValid { get { return Origin.IsValid && ZAxis.IsValid && ZAxis.Length > 0.5; } }
-        public Point3d PointAt(double u, double v) { return Origin + u * XAxis + v * YAxis; }
         public Point3d PointAt(double u, double v, double w) { return Origin + u * XAxis + v * YAxis + w * ZAxis; }
-        public bool ClosestParameter(Point3d p, out double s, out double t)
-        {
-            Vector3d d = p - Origin; s = d * XAxis; t = d * YAxis; return true;
-        }
-        public Point3d ClosestPoint(Point3d p) { double s, t; ClosestParameter(p, out s, out t); return PointAt(s, t); }
-        public double DistanceTo(Point3d p) { return (p - Origin) * ZAxis; }
-        public bool RemapToPlaneSpace(Point3d p, out Point3d mapped)
-        {
-            Vector3d d = p - Origin; mapped = new Point3d(d * XAxis, d * YAxis, d * ZAxis); return true;
-        }
-        public void Flip() { Vector3d x = XAxis; XAxis = YAxis; YAxis = x; ZAxis = -ZAxis; }
-        public bool Transform(Transform x)
-        {
-            Point3d o = Origin; o.Transform(x);
-            Point3d px = Origin + XAxis, py = Origin + YAxis; px.Transform(x); py.Transform(x);
-            this = new Plane(o, px - o, py - o); return true;
-        }
         public override string ToString() { return "O(" + Origin + ") Z(" + ZAxis + ")"; }
     }
 
@@ -81,7 +57,6 @@ namespace Rhino.Geometry
             }
         }
         public static Transform Translation(Vector3d v) { Transform t = Identity; t.M03 = v.X; t.M13 = v.Y; t.M23 = v.Z; return t; }
-        public static Transform Translation(double x, double y, double z) { return Translation(new Vector3d(x, y, z)); }
         public static Transform Scale(Point3d anchor, double factor)
         {
             Transform t = new Transform(factor);
@@ -100,15 +75,6 @@ namespace Rhino.Geometry
             Point3d r = t * center;
             t.M03 = center.X - r.X; t.M13 = center.Y - r.Y; t.M23 = center.Z - r.Z;
             return t;
-        }
-        public static Transform Rotation(double angle, Point3d center) { return Rotation(angle, Vector3d.ZAxis, center); }
-        /// <summary>Rotation taking direction start to direction end about center.</summary>
-        public static Transform Rotation(Vector3d start, Vector3d end, Point3d center)
-        {
-            Vector3d axis = Vector3d.CrossProduct(start, end);
-            double a = Vector3d.VectorAngle(start, end);
-            if (axis.Length < 1e-12) { if (a < 1e-12) return Identity; axis.PerpendicularTo(start); }
-            return Rotation(a, axis, center);
         }
         /// <summary>Maps plane a's coordinates onto plane b.</summary>
         public static Transform PlaneToPlane(Plane a, Plane b)
@@ -149,12 +115,10 @@ namespace Rhino.Geometry
         public Point3d From, To;
         public Line(Point3d from, Point3d to) { From = from; To = to; }
         public Line(Point3d from, Vector3d direction) { From = from; To = from + direction; }
-        public Line(double x0, double y0, double z0, double x1, double y1, double z1) { From = new Point3d(x0, y0, z0); To = new Point3d(x1, y1, z1); }
         public static Line Unset { get { return new Line(Point3d.Unset, Point3d.Unset); } }
         public bool IsValid { get { return From.IsValid && To.IsValid && From != To; } }
         public double Length { get { return From.DistanceTo(To); } }
         public Vector3d Direction { get { return To - From; } }
-        public Vector3d UnitTangent { get { Vector3d d = Direction; d.Unitize(); return d; } }
         public BoundingBox BoundingBox { get { return new BoundingBox(new[] { From, To }); } }
         public Point3d PointAt(double t) { return From + t * (To - From); }
         public double ClosestParameter(Point3d p)
@@ -162,15 +126,7 @@ namespace Rhino.Geometry
             Vector3d d = Direction; double l = d.SquareLength;
             return l == 0 ? 0 : ((p - From) * d) / l;
         }
-        public Point3d ClosestPoint(Point3d p, bool limitToFiniteSegment)
-        {
-            double t = ClosestParameter(p);
-            if (limitToFiniteSegment) t = Math.Max(0, Math.Min(1, t));
-            return PointAt(t);
-        }
-        public double DistanceTo(Point3d p, bool limitToFiniteSegment) { return p.DistanceTo(ClosestPoint(p, limitToFiniteSegment)); }
         public bool Transform(Transform x) { From.Transform(x); To.Transform(x); return true; }
-        public void Flip() { Point3d t = From; From = To; To = t; }
         public LineCurve ToNurbsCurve() { return new LineCurve(this); }
         public override string ToString() { return From + " -> " + To; }
     }
@@ -179,35 +135,5 @@ namespace Rhino.Geometry
     {
         public Polyline() { }
         public Polyline(IEnumerable<Point3d> points) : base(points) { }
-        public bool IsValid { get { return Count > 1; } }
-        public bool IsClosed { get { return Count > 2 && this[0].DistanceTo(this[Count - 1]) < RhinoMath.ZeroTolerance; } }
-        public int SegmentCount { get { return Math.Max(0, Count - 1); } }
-        public double Length
-        {
-            get { double s = 0; for (int i = 1; i < Count; i++) s += this[i - 1].DistanceTo(this[i]); return s; }
-        }
-        public Line SegmentAt(int i) { return new Line(this[i], this[i + 1]); }
-        public Line[] GetSegments()
-        {
-            Line[] r = new Line[SegmentCount];
-            for (int i = 0; i < r.Length; i++) r[i] = SegmentAt(i);
-            return r;
-        }
-        public Point3d PointAt(double t)
-        {
-            if (Count == 0) return Point3d.Unset;
-            int i = (int)Math.Floor(t);
-            if (i < 0) i = 0; if (i > Count - 2) i = Math.Max(0, Count - 2);
-            return Count == 1 ? this[0] : SegmentAt(i).PointAt(t - i);
-        }
-        public Point3d CenterPoint()
-        {
-            int n = IsClosed ? Count - 1 : Count;
-            Point3d c = Point3d.Origin;
-            for (int i = 0; i < n; i++) c += this[i];
-            return n > 0 ? c / n : Point3d.Unset;
-        }
-        public void Transform(Transform x) { for (int i = 0; i < Count; i++) { Point3d p = this[i]; p.Transform(x); this[i] = p; } }
-        public PolylineCurve ToNurbsCurve() { return new PolylineCurve(this); }
     }
 }

@@ -32,15 +32,9 @@ namespace Rhino.Geometry
         }
         double IsoLength(int dir)
         {
-            Interval d = Domain(dir), o = Domain(1 - dir);
+            Interval o = Domain(1 - dir);
             double best = 0;
-            foreach (double s in new[] { o.T0, o.Mid, o.T1 })
-            {
-                Point3d[] p = Iso(dir, s, 32);
-                double l = 0;
-                for (int i = 1; i < p.Length; i++) l += p[i - 1].DistanceTo(p[i]);
-                best = Math.Max(best, l);
-            }
+            foreach (double s in new[] { o.T0, o.Mid, o.T1 }) best = Math.Max(best, Curve.Length(Iso(dir, s, 32)));
             return best;
         }
         /// <summary>Points along the isocurve running in direction dir at the other parameter s.</summary>

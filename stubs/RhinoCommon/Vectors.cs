@@ -10,9 +10,6 @@ namespace Rhino
         public const double UnsetValue = -1.23432101234321E+308;
         public const float UnsetSingle = -1.234321E+38f;
         public const double ZeroTolerance = 2.3283064365386963e-10;
-        public const double SqrtEpsilon = 1.490116119385e-8;
-        public static double ToRadians(double degrees) { return degrees * Math.PI / 180.0; }
-        public static double ToDegrees(double radians) { return radians * 180.0 / Math.PI; }
         public static bool IsValidDouble(double x) { return x != UnsetValue && !double.IsNaN(x) && !double.IsInfinity(x); }
     }
 }
@@ -50,7 +47,6 @@ namespace Rhino.Geometry
         public static implicit operator Point3d(Point3f p) { return new Point3d(p.X, p.Y, p.Z); }
         public static explicit operator Point3d(Vector3d v) { return new Point3d(v.X, v.Y, v.Z); }
         public static explicit operator Vector3d(Point3d p) { return new Vector3d(p.X, p.Y, p.Z); }
-        public bool EpsilonEquals(Point3d p, double e) { return Math.Abs(X - p.X) <= e && Math.Abs(Y - p.Y) <= e && Math.Abs(Z - p.Z) <= e; }
         public bool Equals(Point3d p) { return this == p; }
         public override bool Equals(object o) { return o is Point3d && this == (Point3d)o; }
         public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397) ^ (Z.GetHashCode() * 7919); }
@@ -104,21 +100,10 @@ namespace Rhino.Geometry
             if (l <= 0 || double.IsNaN(l)) return false;
             X /= l; Y /= l; Z /= l; return true;
         }
-        public void Reverse() { X = -X; Y = -Y; Z = -Z; }
         public void Transform(Transform x)
         {
             Vector3d v = new Vector3d(x.M00 * X + x.M01 * Y + x.M02 * Z, x.M10 * X + x.M11 * Y + x.M12 * Z, x.M20 * X + x.M21 * Y + x.M22 * Z);
             this = v;
-        }
-        public bool Rotate(double angle, Vector3d axis) { Transform(Geometry.Transform.Rotation(angle, axis, Point3d.Origin)); return true; }
-        public int IsParallelTo(Vector3d other) { return IsParallelTo(other, Math.PI / 180.0); }
-        public int IsParallelTo(Vector3d other, double angleTolerance)
-        {
-            double ll = Length * other.Length;
-            if (ll <= 0) return 0;
-            double c = (this * other) / ll;
-            double ct = Math.Cos(angleTolerance);
-            return c >= ct ? 1 : c <= -ct ? -1 : 0;
         }
         public bool PerpendicularTo(Vector3d v)
         {
@@ -141,10 +126,6 @@ namespace Rhino.Geometry
         {
             return new Vector3d(a.Y * b.Z - a.Z * b.Y, a.Z * b.X - a.X * b.Z, a.X * b.Y - a.Y * b.X);
         }
-        public static double Multiply(Vector3d a, Vector3d b) { return a * b; }
-        public static Vector3d Multiply(Vector3d a, double t) { return a * t; }
-        public static Vector3d Add(Vector3d a, Vector3d b) { return a + b; }
-        public static Vector3d Subtract(Vector3d a, Vector3d b) { return a - b; }
         public static double VectorAngle(Vector3d a, Vector3d b)
         {
             if (!a.Unitize() || !b.Unitize()) return RhinoMath.UnsetValue;
@@ -171,7 +152,6 @@ namespace Rhino.Geometry
         public static bool operator ==(Vector3d a, Vector3d b) { return a.X == b.X && a.Y == b.Y && a.Z == b.Z; }
         public static bool operator !=(Vector3d a, Vector3d b) { return !(a == b); }
         public static implicit operator Vector3d(Vector3f v) { return new Vector3d(v.X, v.Y, v.Z); }
-        public bool EpsilonEquals(Vector3d v, double e) { return Math.Abs(X - v.X) <= e && Math.Abs(Y - v.Y) <= e && Math.Abs(Z - v.Z) <= e; }
         public bool Equals(Vector3d v) { return this == v; }
         public override bool Equals(object o) { return o is Vector3d && this == (Vector3d)o; }
         public override int GetHashCode() { return X.GetHashCode() ^ (Y.GetHashCode() * 397) ^ (Z.GetHashCode() * 7919); }
@@ -182,10 +162,6 @@ namespace Rhino.Geometry
     {
         public float X, Y, Z;
         public Vector3f(float x, float y, float z) { X = x; Y = y; Z = z; }
-        public double Length { get { return ((Vector3d)this).Length; } }
-        public bool Unitize() { Vector3d v = this; if (!v.Unitize()) return false; X = (float)v.X; Y = (float)v.Y; Z = (float)v.Z; return true; }
-        public void Reverse() { X = -X; Y = -Y; Z = -Z; }
-        public static Vector3f operator *(Vector3f a, float t) { return new Vector3f(a.X * t, a.Y * t, a.Z * t); }
         public static Vector3f operator -(Vector3f a) { return new Vector3f(-a.X, -a.Y, -a.Z); }
         public static explicit operator Vector3f(Vector3d v) { return new Vector3f((float)v.X, (float)v.Y, (float)v.Z); }
         public override string ToString() { return ((Vector3d)this).ToString(); }
@@ -202,7 +178,6 @@ namespace Rhino.Geometry
         public bool IsValid { get { return RhinoMath.IsValidDouble(T0) && RhinoMath.IsValidDouble(T1); } }
         public double ParameterAt(double normalized) { return T0 + normalized * (T1 - T0); }
         public double NormalizedParameterAt(double t) { return T1 == T0 ? 0 : (t - T0) / (T1 - T0); }
-        public bool IncludesParameter(double t) { return t >= Min && t <= Max; }
         public override string ToString() { return T0 + "," + T1; }
     }
 
@@ -217,15 +192,11 @@ namespace Rhino.Geometry
         }
         public static BoundingBox Empty { get { return new BoundingBox(Point3d.Unset, Point3d.Unset); } }
         public bool IsValid { get { return Min.IsValid && Max.IsValid && Min.X <= Max.X && Min.Y <= Max.Y && Min.Z <= Max.Z; } }
-        public Point3d Center { get { return 0.5 * (Min + Max); } }
-        public Vector3d Diagonal { get { return Max - Min; } }
         public void Union(Point3d p)
         {
             if (!Min.IsValid) { Min = p; Max = p; return; }
             Min = new Point3d(Math.Min(Min.X, p.X), Math.Min(Min.Y, p.Y), Math.Min(Min.Z, p.Z));
             Max = new Point3d(Math.Max(Max.X, p.X), Math.Max(Max.Y, p.Y), Math.Max(Max.Z, p.Z));
         }
-        public void Union(BoundingBox b) { if (b.IsValid) { Union(b.Min); Union(b.Max); } }
-        public bool Contains(Point3d p) { return IsValid && p.X >= Min.X && p.X <= Max.X && p.Y >= Min.Y && p.Y <= Max.Y && p.Z >= Min.Z && p.Z <= Max.Z; }
     }
 }
