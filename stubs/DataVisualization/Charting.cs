@@ -137,7 +137,8 @@ namespace System.Windows.Forms.DataVisualization.Charting
             bool stacked = series[0].ChartType == SeriesChartType.StackedBar || series[0].ChartType == SeriesChartType.StackedColumn || series[0].ChartType == SeriesChartType.StackedArea;
             bool horizontal = series[0].ChartType == SeriesChartType.Bar || series[0].ChartType == SeriesChartType.StackedBar;
             Func<Series, int, double> Y = (s, i) => i < s.Points.Count ? s.Points[i].YValues[0] : 0;
-            Func<int, int, double> Base = (k, i) => stacked ? series.Take(k).Sum(s => Y(s, i)) : 0;
+            // Stacked: per point, the total of the series drawn so far (what the next series sits on); else all 0.
+            double[] below = new double[n];
             double max = Enumerable.Range(0, n).Max(i => stacked ? series.Sum(s => Math.Max(0, Y(s, i))) : series.Max(s => Y(s, i)));
             double min = Math.Min(0, series.Min(s => s.Points.Min(p => p.YValues[0])));
             if (max <= min) max = min + 1;
@@ -185,21 +186,21 @@ namespace System.Windows.Forms.DataVisualization.Charting
                 using (Pen line = new Pen(color, Math.Max(1, s.BorderWidth)))
                 {
                     border.DashStyle = line.DashStyle = s.BorderDashStyle == ChartDashStyle.Dash ? DashStyle.Dash : s.BorderDashStyle == ChartDashStyle.Dot ? DashStyle.Dot : DashStyle.Solid;
-                    PointF[] pts = Enumerable.Range(0, s.Points.Count).Select(i => P(C(i), V(Base(k, i) + Y(s, i)))).ToArray();
+                    PointF[] pts = Enumerable.Range(0, s.Points.Count).Select(i => P(C(i), V(below[i] + Y(s, i)))).ToArray();
                     switch (s.ChartType)
                     {
                         case SeriesChartType.Bar: case SeriesChartType.Column: case SeriesChartType.StackedBar: case SeriesChartType.StackedColumn:
                             float w = slot * 0.8f / (stacked ? 1 : series.Count);
                             for (int i = 0; i < s.Points.Count; i++)
                             {
-                                float c0 = C(i) - slot * 0.4f + (stacked ? 0 : k * w), a = V(Base(k, i)), b = V(Base(k, i) + Y(s, i));
+                                float c0 = C(i) - slot * 0.4f + (stacked ? 0 : k * w), a = V(below[i]), b = V(below[i] + Y(s, i));
                                 RectangleF bar = horizontal ? RectangleF.FromLTRB(Math.Min(a, b), c0, Math.Max(a, b), c0 + w) : RectangleF.FromLTRB(c0, Math.Min(a, b), c0 + w, Math.Max(a, b));
                                 g.FillRectangle(fill, bar);
                                 g.DrawRectangle(border, bar.X, bar.Y, bar.Width, bar.Height);
                             }
                             break;
                         case SeriesChartType.StackedArea:
-                            PointF[] under = Enumerable.Range(0, s.Points.Count).Reverse().Select(i => P(C(i), V(Base(k, i)))).ToArray();
+                            PointF[] under = Enumerable.Range(0, s.Points.Count).Reverse().Select(i => P(C(i), V(below[i]))).ToArray();
                             if (pts.Length > 1) { g.FillPolygon(fill, pts.Concat(under).ToArray()); g.DrawLines(border, pts); }
                             break;
                         case SeriesChartType.Point:
@@ -216,6 +217,7 @@ namespace System.Windows.Forms.DataVisualization.Charting
                             break;
                     }
                 }
+                if (stacked) for (int i = 0; i < n; i++) below[i] += Y(s, i);
             }
             for (int k = 0; k < series.Count && Legends.Count > 0; k++)
                 using (Brush fill = new SolidBrush(SeriesColor(k)))

@@ -54,7 +54,7 @@ namespace Microsoft.Office.Interop.Excel
         public void SaveAs(object Filename)
         {
             m_path = Path.GetFullPath((string)Filename);
-            m_book.SaveAs(m_path);
+            Save();
         }
     }
 

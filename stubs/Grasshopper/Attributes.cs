@@ -6,7 +6,6 @@ namespace Grasshopper.Kernel
 {
     public partial interface IGH_Attributes
     {
-        GH_DocumentObject DocObject { get; }
         GH_ObjectResponse RespondToMouseDoubleClick(GH_Canvas sender, GH_CanvasMouseEvent e);
     }
 
@@ -14,7 +13,6 @@ namespace Grasshopper.Kernel
     {
         public GH_Attributes(T owner) { Owner = owner; }
         public T Owner { get; private set; }
-        public GH_DocumentObject DocObject { get { return Owner; } }
         public virtual GH_ObjectResponse RespondToMouseDoubleClick(GH_Canvas sender, GH_CanvasMouseEvent e) { return GH_ObjectResponse.Ignore; }
     }
 }

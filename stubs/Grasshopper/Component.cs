@@ -39,7 +39,6 @@ namespace Grasshopper.Kernel
         public abstract Guid ComponentGuid { get; }
         public virtual GH_Exposure Exposure { get { return GH_Exposure.primary; } }
         protected virtual Bitmap Icon { get { return null; } }
-        public Bitmap Icon_24x24 { get { return Icon; } }
         public IGH_Attributes Attributes
         {
             get { if (m_attributes == null) CreateAttributes(); return m_attributes; }
@@ -162,7 +161,6 @@ namespace Grasshopper.Kernel
             internal readonly GH_Component m_owner;
             internal readonly List<IGH_Param> m_list;
             internal GH_ParamManagerBase(GH_Component owner, List<IGH_Param> list) { m_owner = owner; m_list = list; }
-            public int ParamCount { get { return m_list.Count; } }
             public IGH_Param this[int index] { get { return m_list[index]; } }
 
             internal int Reg(IGH_Param p, string name, string nick, string desc, GH_ParamAccess access, params object[] def)
@@ -176,7 +174,6 @@ namespace Grasshopper.Kernel
             public int AddParameter(IGH_Param param, string name, string nickname, string description, GH_ParamAccess access) { return Reg(param, name, nickname, description, access); }
             public void RegisterParam(IGH_Param param, string name, string nickname, string description) { Reg(param, name, nickname, description, GH_ParamAccess.item); }
             public int AddGenericParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_GenericObject(), n, nn, d, a); }
-            public int AddGeometryParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Geometry(), n, nn, d, a); }
             public int AddPointParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Point(), n, nn, d, a); }
             public int AddVectorParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Vector(), n, nn, d, a); }
             public int AddNumberParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Number(), n, nn, d, a); }
@@ -188,7 +185,6 @@ namespace Grasshopper.Kernel
             public int AddPlaneParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Plane(), n, nn, d, a); }
             public int AddCurveParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Curve(), n, nn, d, a); }
             public int AddSurfaceParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Surface(), n, nn, d, a); }
-            public int AddBrepParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Brep(), n, nn, d, a); }
             public int AddMeshParameter(string n, string nn, string d, GH_ParamAccess a) { return Reg(new Param_Mesh(), n, nn, d, a); }
             public void Register_GenericParam(string n, string nn, string d, GH_ParamAccess a = GH_ParamAccess.item) { AddGenericParameter(n, nn, d, a); }
             public void Register_PointParam(string n, string nn, string d, GH_ParamAccess a = GH_ParamAccess.item) { AddPointParameter(n, nn, d, a); }
@@ -232,7 +228,6 @@ namespace Grasshopper.Kernel
     {
         int Iteration { get; }
         bool GetData<T>(int index, ref T destination);
-        bool GetData<T>(string name, ref T destination);
         bool GetDataList<T>(int index, List<T> list);
         bool GetDataTree<T>(int index, out GH_Structure<T> tree) where T : IGH_Goo;
         bool SetData(int index, object data);
@@ -267,25 +262,25 @@ namespace Grasshopper.Kernel
             return false;
         }
 
+        /// <summary>The current branch of input index; null when there is no such input.</summary>
+        IList InputBranch(int index)
+        {
+            return index < 0 || index >= m_owner.Params.Input.Count ? null : BranchOf(m_owner.Params.Input[index]);
+        }
+
         public bool GetData<T>(int index, ref T destination)
         {
-            if (index < 0 || index >= m_owner.Params.Input.Count) return false;
-            IList b = BranchOf(m_owner.Params.Input[index]);
+            IList b = InputBranch(index);
             T v;
-            if (b.Count == 0 || !Cast((IGH_Goo)b[Math.Min(m_item, b.Count - 1)], out v)) return false;
+            if (b == null || b.Count == 0 || !Cast((IGH_Goo)b[Math.Min(m_item, b.Count - 1)], out v)) return false;
             destination = v;
             return true;
         }
 
-        public bool GetData<T>(string name, ref T destination)
-        {
-            return GetData(m_owner.Params.Input.FindIndex(p => p.Name == name || p.NickName == name), ref destination);
-        }
-
         public bool GetDataList<T>(int index, List<T> list)
         {
-            if (index < 0 || index >= m_owner.Params.Input.Count) return false;
-            IList b = BranchOf(m_owner.Params.Input[index]);
+            IList b = InputBranch(index);
+            if (b == null) return false;
             foreach (IGH_Goo g in b) { T v; if (Cast(g, out v)) list.Add(v); }
             return b.Count > 0;
         }

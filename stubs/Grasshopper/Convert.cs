@@ -37,11 +37,6 @@ namespace Grasshopper.Kernel
             return new GH_ObjectWrapper(data);
         }
 
-        public static IGH_GeometricGoo ToGeometricGoo(object data)
-        {
-            return (data as IGH_GeometricGoo) ?? (ToGoo(Unwrap(data)) as IGH_GeometricGoo);
-        }
-
         public static bool ToDouble(object data, ref double destination, GH_Conversion conversion_level)
         {
             data = Unwrap(data);

@@ -15,7 +15,6 @@ namespace Grasshopper.Kernel.Data
         public GH_Path(int index) { m_idx = new[] { index }; }
         public GH_Path(params int[] indices) { m_idx = (int[])indices.Clone(); }
         public GH_Path(GH_Path other) : this(other.m_idx) { }
-        public int[] Indices { get { return (int[])m_idx.Clone(); } }
         public int Length { get { return m_idx.Length; } }
         public int this[int i] { get { return m_idx[i]; } }
         public override string ToString() { return "{" + string.Join(";", m_idx) + "}"; }
@@ -43,7 +42,6 @@ namespace Grasshopper.Kernel.Data
         int PathCount { get; }
         int DataCount { get; }
         IEnumerable<IGH_Goo> AllData(bool skipNulls);
-        IList get_Branch(GH_Path path);
         void Clear();
     }
 
@@ -56,24 +54,20 @@ namespace Grasshopper.Kernel.Data
         public IList<List<T>> Branches { get { return m_data.Values; } }
         public int PathCount { get { return m_data.Count; } }
         public int DataCount { get { return m_data.Values.Sum(b => b.Count); } }
-        public bool IsEmpty { get { return DataCount == 0; } }
         public List<T> get_Branch(int index) { return m_data.Values[index]; }
-        public List<T> get_Branch(GH_Path path) { List<T> b; return m_data.TryGetValue(path, out b) ? b : null; }
         IList IGH_DataTree.get_Branch(int index) { return get_Branch(index); }
-        IList IGH_Structure.get_Branch(GH_Path path) { return get_Branch(path); }
         public List<T> EnsurePath(GH_Path path) { List<T> b; if (!m_data.TryGetValue(path, out b)) m_data.Add(path, b = new List<T>()); return b; }
         public void Append(T data, GH_Path path) { EnsurePath(path).Add(data); }
-        public void Append(T data) { Append(data, LastPath); }
         public void AppendRange(IEnumerable<T> data, GH_Path path) { EnsurePath(path).AddRange(data); }
-        public void AppendRange(IEnumerable<T> data) { AppendRange(data, LastPath); }
-        GH_Path LastPath { get { return PathCount > 0 ? m_data.Keys[PathCount - 1] : new GH_Path(0); } }
+        /// <summary>Appends every branch of the other structure, path by path.</summary>
+        internal void AppendAll(GH_Structure<T> o) { foreach (var kv in o.m_data) AppendRange(kv.Value, kv.Key); }
         public void Clear() { m_data.Clear(); }
         public IEnumerable<T> AllData(bool skipNulls) { return m_data.Values.SelectMany(b => b).Where(x => !skipNulls || x != null); }
         IEnumerable<IGH_Goo> IGH_Structure.AllData(bool skipNulls) { return AllData(skipNulls).Cast<IGH_Goo>(); }
         public GH_Structure<T> ShallowDuplicate()
         {
             var s = new GH_Structure<T>();
-            foreach (var kv in m_data) s.AppendRange(kv.Value, kv.Key);
+            s.AppendAll(this);
             return s;
         }
         public override string ToString() { return string.Format("Tree (Paths={0}, Data={1})", PathCount, DataCount); }
@@ -87,15 +81,9 @@ namespace Grasshopper
     {
         readonly SortedList<GH_Path, List<T>> m_data = new SortedList<GH_Path, List<T>>();
         public IList<GH_Path> Paths { get { return m_data.Keys; } }
-        public int BranchCount { get { return m_data.Count; } }
-        public int DataCount { get { return m_data.Values.Sum(b => b.Count); } }
         public List<T> Branch(int index) { return m_data.Values[index]; }
-        public List<T> Branch(GH_Path path) { List<T> b; return m_data.TryGetValue(path, out b) ? b : null; }
         IList IGH_DataTree.get_Branch(int index) { return Branch(index); }
         public List<T> EnsurePath(GH_Path path) { List<T> b; if (!m_data.TryGetValue(path, out b)) m_data.Add(path, b = new List<T>()); return b; }
         public void Add(T data, GH_Path path) { EnsurePath(path).Add(data); }
-        public void Add(T data) { Add(data, BranchCount > 0 ? m_data.Keys[BranchCount - 1] : new GH_Path(0)); }
-        public void AddRange(IEnumerable<T> data, GH_Path path) { EnsurePath(path).AddRange(data); }
-        public IEnumerable<T> AllData() { return m_data.Values.SelectMany(b => b); }
     }
 }

@@ -13,10 +13,6 @@ namespace Grasshopper.Kernel
         readonly List<GH_ScheduleDelegate> m_scheduled = new List<GH_ScheduleDelegate>();
         bool m_solving, m_pending;
 
-        public IList<GH_DocumentObject> Objects { get { return m_objects.AsReadOnly(); } }
-        public int ObjectCount { get { return m_objects.Count; } }
-        public bool SolutionPending { get { return m_pending; } }
-
         public bool AddObject(GH_DocumentObject obj, bool update)
         {
             if (obj == null || m_objects.Contains(obj)) return false;

@@ -50,9 +50,8 @@ namespace Grasshopper.Kernel.Parameters
 {
     public partial class Param_Integer
     {
-        readonly SortedList<int, string> m_named = new SortedList<int, string>();
-        /// <summary>Names a value (the host shows the names in the param's menu).</summary>
-        public void AddNamedValue(string name, int value) { m_named[value] = name; }
+        /// <summary>Names a value (the host shows the names in the param's menu); the stand-in shows no value list.</summary>
+        public void AddNamedValue(string name, int value) { }
     }
 }
 

@@ -83,7 +83,7 @@ namespace Grasshopper.Kernel
             m_data.Clear();
             if (m_sources.Count == 0)
             {
-                foreach (GH_Path p in m_persistent.Paths) m_data.AppendRange(m_persistent.get_Branch(p), p);
+                m_data.AppendAll(m_persistent);
                 return;
             }
             foreach (IGH_Param s in m_sources)
@@ -102,11 +102,11 @@ namespace Grasshopper.Kernel
         public void SetPersistentData(params object[] values)
         {
             m_persistent.Clear();
-            m_persistent.EnsurePath(new GH_Path(0));
+            List<T> branch = m_persistent.EnsurePath(new GH_Path(0));
             foreach (object v in values)
             {
-                if (v is IEnumerable && !(v is string) && !(v is IGH_Goo)) foreach (object o in (IEnumerable)v) m_persistent.Append(CastItem(o));
-                else m_persistent.Append(CastItem(v));
+                if (v is IEnumerable && !(v is string) && !(v is IGH_Goo)) foreach (object o in (IEnumerable)v) branch.Add(CastItem(o));
+                else branch.Add(CastItem(v));
             }
             OwnerObject.ExpireSolution(false);
         }
@@ -154,16 +154,6 @@ namespace Grasshopper.Kernel.Parameters
         public Param_GenericObject() : base("Generic Data", "Data", "9df8c06c-c114-419c-961b-91e36dcefa14") { }
         internal override IGH_Goo CastItem(object data) { return GH_Convert.ToGoo(data); }
     }
-    public partial class Param_Geometry : GH_HostParam<IGH_GeometricGoo>
-    {
-        public Param_Geometry() : base("Geometry", "Geo", "050cb963-036c-48be-b0fc-6c6ff784b792") { }
-        internal override IGH_GeometricGoo CastItem(object data)
-        {
-            var g = data == null ? null : GH_Convert.ToGeometricGoo(data);
-            if (g == null && data != null) AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Data conversion failed to Geometry");
-            return g;
-        }
-    }
     public partial class Param_Point : GH_HostParam<GH_Point> { public Param_Point() : base("Point", "Pt", "fa8b5cd4-a99a-4872-a9e6-d2ed74e725e9") { } }
     public partial class Param_Vector : GH_HostParam<GH_Vector> { public Param_Vector() : base("Vector", "Vec", "12f9cc45-fa3f-469c-8027-9ce3f20fc5fc") { } }
     public partial class Param_Number : GH_HostParam<GH_Number> { public Param_Number() : base("Number", "Num", "8d9d9996-728d-479a-a9d7-ebfed795636e") { } }
@@ -175,6 +165,5 @@ namespace Grasshopper.Kernel.Parameters
     public partial class Param_Plane : GH_HostParam<GH_Plane> { public Param_Plane() : base("Plane", "Pln", "7d220776-81d3-4516-a7a0-24728a921e2b") { } }
     public partial class Param_Curve : GH_HostParam<GH_Curve> { public Param_Curve() : base("Curve", "Crv", "867244e7-1133-4201-bf6f-3b72d6480f2e") { } }
     public partial class Param_Surface : GH_HostParam<GH_Surface> { public Param_Surface() : base("Surface", "Srf", "23760f51-4424-4801-9967-782e45e9095c") { } }
-    public partial class Param_Brep : GH_HostParam<GH_Brep> { public Param_Brep() : base("Brep", "Brep", "b45a829e-5154-4dbf-a569-ce7c21f7fa8e") { } }
     public partial class Param_Mesh : GH_HostParam<GH_Mesh> { public Param_Mesh() : base("Mesh", "Mesh", "c484164a-9fcf-4f12-9d15-cbe3b68b0507") { } }
 }

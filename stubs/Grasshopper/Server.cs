@@ -5,15 +5,14 @@ using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using Grasshopper.GUI.Canvas;
 using Grasshopper.Kernel;
 
 namespace Grasshopper.Kernel
 {
     public abstract partial class GH_AssemblyInfo
     {
-        public virtual string Name { get { return GetType().Assembly.GetName().Name; } }
-        public virtual string Version { get { return GetType().Assembly.GetName().Version.ToString(); } }
+        public virtual string Name { get { return Assembly.GetName().Name; } }
+        public virtual string Version { get { return Assembly.GetName().Version.ToString(); } }
         public virtual string Description { get { return string.Empty; } }
         public virtual Bitmap Icon { get { return null; } }
         public virtual GH_LibraryLicense License { get { return GH_LibraryLicense.unset; } }
@@ -30,8 +29,6 @@ namespace Grasshopper.Kernel
         readonly Assembly m_asm;
         internal GH_DefaultAssemblyInfo(Assembly asm) { m_asm = asm; }
         public override Assembly Assembly { get { return m_asm; } }
-        public override string Name { get { return m_asm.GetName().Name; } }
-        public override string Version { get { return m_asm.GetName().Version.ToString(); } }
     }
 
     public abstract partial class GH_AssemblyPriority
@@ -105,14 +102,16 @@ namespace Grasshopper.Kernel
             try { asm = Assembly.LoadFrom(path); types = asm.GetExportedTypes(); }
             catch (Exception) { return false; }
             Type infoType = types.FirstOrDefault(t => typeof(GH_AssemblyInfo).IsAssignableFrom(t) && !t.IsAbstract);
-            bool plugin = infoType != null || types.Any(t => !t.IsAbstract && (typeof(GH_AssemblyPriority).IsAssignableFrom(t) || typeof(GH_DocumentObject).IsAssignableFrom(t)));
+            List<Type> priorityTypes = types.Where(t => typeof(GH_AssemblyPriority).IsAssignableFrom(t) && !t.IsAbstract).ToList();
+            List<Type> objectTypes = types.Where(t => typeof(GH_DocumentObject).IsAssignableFrom(t) && !t.IsAbstract).ToList();
+            bool plugin = infoType != null || priorityTypes.Count > 0 || objectTypes.Count > 0;
             if (!plugin || asm == typeof(GH_AssemblyInfo).Assembly || m_libraries.Any(l => l.Assembly == asm)) return false;
-            foreach (Type t in types.Where(t => typeof(GH_AssemblyPriority).IsAssignableFrom(t) && !t.IsAbstract))
+            foreach (Type t in priorityTypes)
                 if (((GH_AssemblyPriority)Activator.CreateInstance(t)).PriorityLoad() == GH_LoadingInstruction.Abort) return false;
             var info = infoType != null ? (GH_AssemblyInfo)Activator.CreateInstance(infoType) : new GH_DefaultAssemblyInfo(asm);
             info.Location = Path.GetFullPath(path);
             m_libraries.Add(info);
-            foreach (Type t in types.Where(t => typeof(GH_DocumentObject).IsAssignableFrom(t) && !t.IsAbstract && t.GetConstructor(Type.EmptyTypes) != null))
+            foreach (Type t in objectTypes.Where(t => t.GetConstructor(Type.EmptyTypes) != null))
             {
                 try { m_proxies.Add(new GH_ObjectProxy((GH_DocumentObject)Activator.CreateInstance(t), info)); }
                 catch (Exception) { }
@@ -121,9 +120,6 @@ namespace Grasshopper.Kernel
             if (handler != null) handler(this, new GH_GHALoadingEventArgs(info.Location, info));
             return true;
         }
-
-        public IGH_ObjectProxy EmitObjectProxy(Guid id) { return m_proxies.FirstOrDefault(p => p.Guid == id); }
-        public GH_DocumentObject EmitObject(Guid id) { var p = EmitObjectProxy(id); return p == null ? null : p.CreateInstance(); }
 
         /// <summary>Finds an object type by name (or nickname), preferring visible ones over hidden/obscure duplicates.</summary>
         public IGH_ObjectProxy FindObjectByName(string name, bool nicknameIsValid, bool ignoreCase)
@@ -141,6 +137,5 @@ namespace Grasshopper
     public static partial class Instances
     {
         public static GH_ComponentServer ComponentServer { get; set; }
-        public static GH_Canvas ActiveCanvas { get; set; }
     }
 }
