@@ -252,6 +252,20 @@ namespace Rhino.Geometry
         /// <summary>Key that groups vertices at exactly the same location (0 and -0 alike).</summary>
         internal static (float, float, float) Key(Point3f p) { return (p.X == 0 ? 0f : p.X, p.Y == 0 ? 0f : p.Y, p.Z == 0 ? 0f : p.Z); }
 
+        /// <summary>The group of each vertex: vertices at exactly the same location share one, numbered in order of first vertex.</summary>
+        internal static int[] GroupByLocation(List<Point3f> v, out int count)
+        {
+            var first = new Dictionary<(float, float, float), int>();
+            int[] map = new int[v.Count]; count = 0;
+            for (int i = 0; i < v.Count; i++)
+            {
+                var k = Key(v[i]); int g;
+                if (!first.TryGetValue(k, out g)) { g = count++; first[k] = g; }
+                map[i] = g;
+            }
+            return map;
+        }
+
         /// <summary>Moves vertex i (and its normal) to index map[i], removing it where map[i] is negative (where several
         /// share an index, the lowest-numbered is kept), and renumbers the faces to match.</summary>
         internal void Renumber(int[] map, int newCount)
@@ -282,16 +296,11 @@ namespace Rhino.Geometry
         public MeshTopo(Mesh mesh)
         {
             m = mesh;
-            TvOf = new int[m.m_v.Count];
-            var byKey = new Dictionary<(float, float, float), int>();
+            int count;
+            TvOf = Mesh.GroupByLocation(m.m_v, out count);
             var groups = new List<List<int>>();
-            for (int i = 0; i < m.m_v.Count; i++)
-            {
-                var k = Mesh.Key(m.m_v[i]);
-                int tv;
-                if (!byKey.TryGetValue(k, out tv)) { tv = groups.Count; byKey[k] = tv; groups.Add(new List<int>()); VEdges.Add(new List<int>()); }
-                groups[tv].Add(i); TvOf[i] = tv;
-            }
+            for (int tv = 0; tv < count; tv++) { groups.Add(new List<int>()); VEdges.Add(new List<int>()); }
+            for (int i = 0; i < m.m_v.Count; i++) groups[TvOf[i]].Add(i);
             foreach (var g in groups) TvVerts.Add(g.ToArray());
             FaceEdges = new int[m.m_f.Count][];
             for (int f = 0; f < m.m_f.Count; f++)

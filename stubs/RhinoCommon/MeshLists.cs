@@ -22,14 +22,8 @@ namespace Rhino.Geometry.Collections
         /// <summary>Merges vertices at exactly the same location; returns true if any were merged.</summary>
         public bool CombineIdentical(bool ignoreNormals, bool ignoreAdditional)
         {
-            var first = new Dictionary<(float, float, float), int>();
-            int[] map = new int[Count]; int n = 0;
-            for (int i = 0; i < Count; i++)
-            {
-                var k = Mesh.Key(m.m_v[i]); int j;
-                if (first.TryGetValue(k, out j)) map[i] = map[j];
-                else { first[k] = i; map[i] = n++; }
-            }
+            int n;
+            int[] map = Mesh.GroupByLocation(m.m_v, out n);
             if (n == Count) return false;
             m.Renumber(map, n);
             return true;
