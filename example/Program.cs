@@ -63,7 +63,7 @@ namespace Example
 
         // Part 001: with GALLALIO_SERVER pointing at the update server, opening the editor lets the installer's
         // background check run; the host pumps its window messages until the check has hooked the clean-up on
-        // closing, lists the user objects installed, then closes.
+        // closing, lists the user objects installed, then closes (which clears the install caches once).
         static void RunUpdater()
         {
             Rhino.RhinoApp.Install();
@@ -74,7 +74,6 @@ namespace Example
             Console.WriteLine("User objects: " + string.Join(", ", Directory.GetFiles(Folders.DefaultUserObjectFolder, "*", SearchOption.AllDirectories)
                 .Select(f => f.Substring(Folders.DefaultUserObjectFolder.Length))));
             Rhino.RhinoApp.Exit();
-            Instances.DocumentEditor.Dispose();
         }
 
         static GH_Component Create(string name)
