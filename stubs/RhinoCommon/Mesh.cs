@@ -2,6 +2,7 @@
 // closest points) computed for real. Only the members the project's files call.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using Rhino.Geometry.Collections;
 
 namespace Rhino
@@ -323,6 +324,38 @@ namespace Rhino.Geometry
                 }
                 FaceEdges[f] = fe.ToArray();
             }
+        }
+
+        /// <summary>The locations of each edge's ends, so that an edge can be found again after an edit.</summary>
+        public List<((float, float, float), (float, float, float))> Ends()
+        {
+            var r = new List<((float, float, float), (float, float, float))>();
+            for (int e = 0; e < EI.Count; e++)
+            {
+                var a = Mesh.Key(m.m_v[TvVerts[EI[e]][0]]); var b = Mesh.Key(m.m_v[TvVerts[EJ[e]][0]]);
+                r.Add(a.CompareTo(b) <= 0 ? (a, b) : (b, a));
+            }
+            return r;
+        }
+
+        /// <summary>Numbers the edges as before an edit: an edge whose ends stayed keeps its index, new edges take the
+        /// indices that went out of use in order and then go at the end, and indices that no edge takes close up.</summary>
+        public void Follow(List<((float, float, float), (float, float, float))> before)
+        {
+            var now = Ends(); var slot = new Dictionary<((float, float, float), (float, float, float)), int>();
+            for (int i = 0; i < before.Count; i++) slot[before[i]] = i;
+            int[] pos = new int[now.Count]; var used = new bool[before.Count];
+            for (int e = 0; e < now.Count; e++) { int i; pos[e] = slot.TryGetValue(now[e], out i) ? i : -1; if (pos[e] >= 0) used[i] = true; }
+            int free = 0, next = before.Count;
+            for (int e = 0; e < now.Count; e++)
+                if (pos[e] < 0) { while (free < used.Length && used[free]) free++; pos[e] = free < used.Length ? free++ : next++; }
+            int[] order = Enumerable.Range(0, now.Count).OrderBy(e => pos[e]).ToArray(), idx = new int[order.Length];
+            for (int k = 0; k < order.Length; k++) idx[order[k]] = k;
+            EI = order.Select(e => EI[e]).ToList(); EJ = order.Select(e => EJ[e]).ToList();
+            EFaces = order.Select(e => EFaces[e]).ToList(); EOrient = order.Select(e => EOrient[e]).ToList();
+            FaceEdges = FaceEdges.Select(fe => fe.Select(e => idx[e]).ToArray()).ToArray();
+            VEdges = VEdges.Select(ve => ve.Select(e => idx[e]).ToList()).ToList();
+            foreach (var key in m_edge.Keys.ToList()) m_edge[key] = idx[m_edge[key]];
         }
 
         static long Pair(int u, int v) { return (long)Math.Min(u, v) * int.MaxValue + Math.Max(u, v); }

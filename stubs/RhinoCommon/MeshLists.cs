@@ -176,7 +176,8 @@ namespace Rhino.Geometry.Collections
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
 
-    /// <summary>Topology edges, I &lt; J, numbered in order of first use by the faces.</summary>
+    /// <summary>Topology edges, I &lt; J, numbered in order of first use by the faces; an edge edit keeps the numbers of
+    /// the edges it leaves alone (see MeshTopo.Follow).</summary>
     public class MeshTopologyEdgeList
     {
         readonly Mesh m;
@@ -209,6 +210,7 @@ namespace Rhino.Geometry.Collections
         {
             MeshTopo tp = T; int e = topologyEdgeIndex;
             if (e < 0 || e >= tp.EI.Count || t <= 0 || t >= 1) return false;
+            var before = tp.Ends();
             bool n = m.HasNormals, fn = m.HasFaceNormals;
             int p = m.m_v.Count;
             m.m_v.Add((Point3f)EdgeLine(e).PointAt(t));
@@ -221,6 +223,7 @@ namespace Rhino.Geometry.Collections
                 else { m.m_f[f] = new MeshFace(a, p, d); m.m_f.Add(new MeshFace(p, b, c2)); m.m_f.Add(new MeshFace(p, c2, d)); }
             }
             m.Refresh(n, fn);
+            m.Topo.Follow(before);
             return true;
         }
 
@@ -233,7 +236,7 @@ namespace Rhino.Geometry.Collections
             int I = t.EI[e], J = t.EJ[e];
             var ni = t.VEdges[I].Select(x => t.Other(x, I)); var nj = t.VEdges[J].Select(x => t.Other(x, J));
             if (ni.Intersect(nj).Count() > t.EFaces[e].Count(f => m.m_f[f].IsTriangle)) return false;
-            bool n = m.HasNormals, fn = m.HasFaceNormals;
+            bool n = m.HasNormals, fn = m.HasFaceNormals; var before = t.Ends();
             Point3f mid = (Point3f)EdgeLine(e).PointAt(0.5);
             int keep = t.TvVerts[I][0];
             var merged = new HashSet<int>(t.TvVerts[I].Concat(t.TvVerts[J]));
@@ -249,6 +252,7 @@ namespace Rhino.Geometry.Collections
             m.m_f = faces;
             m.Vertices.CullUnused();
             m.Refresh(n, fn);
+            m.Topo.Follow(before);
             return true;
         }
 
@@ -264,11 +268,12 @@ namespace Rhino.Geometry.Collections
         {
             int a, b, c, d;
             if (!Quad(topologyEdgeIndex, out a, out b, out c, out d)) return false;
-            bool n = m.HasNormals, fn = m.HasFaceNormals;
+            bool n = m.HasNormals, fn = m.HasFaceNormals; var before = T.Ends();
             var fs = T.EFaces[topologyEdgeIndex];
             m.m_f[fs[0]] = new MeshFace(a, d, c);
             m.m_f[fs[1]] = new MeshFace(b, c, d);
             m.Refresh(n, fn);
+            m.Topo.Follow(before);
             return true;
         }
 

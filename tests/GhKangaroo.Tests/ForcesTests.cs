@@ -55,6 +55,10 @@ namespace GhKangaroo.Tests
             AssertNear(Y + Shift, KH.Particles(k)[2]);
             var moved = ((GH_Mesh)KH.Out(k, 3).Single()).Value;
             AssertNear(Y + Shift, new Point3d(moved.Vertices[2]));
+            Assert.Equal(new Point3f(0, 1, 0), mesh.Vertices[2]);
+            KH.Run(d, k, 150);
+            Assert.Empty(k.RuntimeMessages(GH_RuntimeMessageLevel.Error));
+            AssertNear(Y, new Point3d(((GH_Mesh)KH.Out(k, 3).Single()).Value.Vertices[2]));
         }
 
         [Fact]
@@ -75,6 +79,9 @@ namespace GhKangaroo.Tests
             Vector3d f = ((GH_Vector)KH.Out(k, 3).Single()).Value;
             Assert.Equal(1, f.X, 6);
             Assert.Equal(1, f.Y, 6);
+            KH.Set(pf, 2, Vector3d.Zero);
+            KH.Run(d, k, 10);
+            Assert.Equal(new Point3d(1, 1, 0), KH.Particles(k)[1]);
         }
 
         [Fact]

@@ -245,6 +245,7 @@ namespace GhKangaroo.Tests
             Assert.Equal(10, lap.Length);
             Assert.Equal(new Vector3d(0, 0, -0.5), lap[4]);
             Assert.All(lap.Where((v, i) => i != 4), v => Assert.Equal(Vector3d.Zero, v));
+            Assert.Equal(new Vector3d(0, 0, -0.5), MeshPhysics.LaplacianSmooth(pm, 1, 0.5)[4]);
 
             Vector3d[] pack = MeshPhysics.CirclePackFixedRadius(RhinoSupport.ToPlanktonMesh(Grid(1, 1)), 1.2, 1);
             Near(P(-0.2, -0.2), (Point3d)pack[0]);

@@ -46,6 +46,14 @@ namespace GhKangaroo.Tests
             Mesh s = Pass(thin, 2.0);
             Assert.True(s.TopologyEdges.GetEdgeIndex(s.TopologyVertices.TopologyVertexIndex(2), s.TopologyVertices.TopologyVertexIndex(3)) >= 0);
             Assert.Equal(-1, s.TopologyEdges.GetEdgeIndex(0, 1));
+
+            Mesh big = Grid(1, 1); big.Transform(Transform.Scale(Point3d.Origin, 4));
+            Mesh b = Pass(big, 1.0, null, 3);
+            for (int e = 0; e < b.TopologyEdges.Count; e++)
+                if (b.TopologyEdges.GetConnectedFaces(e).Length == 1) Assert.True(b.TopologyEdges.EdgeLine(e).Length <= 1.433);
+            Point3d[] v = b.Vertices.ToPoint3dArray();
+            double area = b.Faces.Sum(f => 0.5 * Vector3d.CrossProduct(v[f.B] - v[f.A], v[f.C] - v[f.A]).Length);
+            Assert.Equal(16, area, 6);
         }
 
         [Fact]

@@ -201,12 +201,22 @@ namespace GhKangaroo.Tests
             Assert.Equal(4, opt.SubIterations);
             Assert.Equal("4", KH.Out(k, 0)[0].ToString());
             Assert.Equal(0, KH.Particles(k)[1].Z, 6);
+            KH.Set(o, 2, 10); KH.Set(o, 11, 0);
+            KH.Run(d, k, 40);
+            Assert.Equal(0, KH.Particles(k)[1].Z, 6);
+            Assert.Equal(0, ((GH_Number)KH.Out(k, 4)[0]).Value, 6);
 
             KH.Set(o, 3, false); KH.Set(o, 11, 7);
             d.NewSolution(false);
             Assert.Equal(SolverType.VelocityVerlet, ((KOptions)KH.Out(o, 0)[0]).Solver);
             KH.Run(d, k, 80);
             Assert.Equal(-2, KH.Particles(k)[1].Z, 2);
+
+            var five = KH.Add(d, new Param_Number());
+            five.SetPersistentData(5.0);
+            k.Params.Input[2].RemoveAllSources(); k.Params.Input[2].AddSource(five);
+            d.NewSolution(false);
+            Assert.Contains("conversion failed", ((GH_Param<KOptions>)k.Params.Input[2]).RuntimeMessages(GH_RuntimeMessageLevel.Error).Single());
         }
 
         [Fact]

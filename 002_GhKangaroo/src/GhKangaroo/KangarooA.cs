@@ -3252,6 +3252,7 @@ namespace GhKangaroo
                                 inMesh = (GH_Mesh)branch[j];
                                 Mesh outMesh = new Mesh();
                                 inMesh.CastTo<Mesh>(out outMesh);
+                                outMesh = outMesh.DuplicateMesh();
 
                                 for (int k = 0; k < outMesh.Vertices.Count; k++)
                                 {

@@ -51,6 +51,7 @@ namespace GhKangaroo
 
                         for (int m = 0; m < adj.Length; m++)
                         {
+                            avepts += A[m];
                         }
 
                         Vectors[i] = (avepts * (1.0 / P.Vertices.GetValence(i)) - pts) * Strength;

@@ -134,6 +134,7 @@ namespace KangarooLib
             bool impact = false;
             for (int s = 0; s < sub; s++)
             {
+                double[] z0 = (double[])P[2].Clone();
                 if (scheme == 0)
                 {
                     double[][] d0 = Deriv(P), y = new double[6][];
@@ -185,7 +186,7 @@ namespace KangarooLib
                         for (int i = 0; i < n; i++) P[c][i] += dt / 6 * (k1[c][i] + 2 * k2[c][i] + 2 * k3[c][i] + k4[c][i]);
                 }
                 Constrain(dt);
-                if (floor) impact |= Floor(sf, kf);
+                if (floor) impact |= Floor(sf, kf, z0);
                 Hold();
             }
 
@@ -262,7 +263,7 @@ namespace KangarooLib
                 Vector3d u = X(y, m_ProjFP2[k]) - X(y, m_ProjFP1[k]), v = m_ProjV[k];
                 u.Unitize();
                 double p = u * v;
-                if (Math.Abs(p) < 1e-3 * v.Length) continue;
+                if (Math.Abs(p) <= 1e-3 * v.Length) continue;
                 Vector3d t = u * (v.SquareLength / p);
                 Add(f, 0, m_ProjFP2[k], t); Add(f, 0, m_ProjFP1[k], -t);
             }
@@ -416,12 +417,13 @@ namespace KangarooLib
         }
 
         /// <summary>
-        /// The floor z = 0: a particle below it is put on it; its normal speed is reflected with the
-        /// restitution and dropped under the settle speed; its tangential speed stops when static
+        /// The floor z = 0: a particle below it is put on it; the normal speed of one that arrived from
+        /// above (z0, its height before the sub-step) is reflected with the restitution and dropped
+        /// under the settle speed, and one that was already on it is held there; its tangential speed stops when static
         /// friction holds it, else loses the kinetic friction share, and keeps the tumble fraction.
         /// Returns whether a particle hit the floor faster than the settle speed.
         /// </summary>
-        bool Floor(double sf, double kf)
+        bool Floor(double sf, double kf, double[] z0)
         {
             double[][] P = m_particles;
             bool impact = false;
@@ -431,8 +433,8 @@ namespace KangarooLib
                 P[2][i] = 0;
                 double vz = P[5][i];
                 if (vz >= 0) continue;
-                impact |= -vz > m_settle;
-                double vn = -vz * m_restitution;
+                impact |= z0[i] > 0 && -vz > m_settle;
+                double vn = z0[i] > 0 ? -vz * m_restitution : 0;
                 if (vn < m_settle) vn = 0;
                 double dv = vn - vz, t = Math.Sqrt(P[3][i] * P[3][i] + P[4][i] * P[4][i]);
                 double keep = t <= sf * dv ? 0 : (t - kf * dv) / t;

@@ -20,9 +20,9 @@ namespace Kangaroo.NodeClass
     {
         bool IGH_Goo.CastFrom(object source)
         {
-            // Compares the source type with itself, so this returns true for any non-null source
-            // while leaving this instance unchanged.
-            return source.GetType().Equals(source.GetType());
+            // Accepts only a source of this goo's own type (leaving this instance unchanged), so
+            // the host reports any other input as a failed conversion.
+            return source.GetType().Equals(GetType());
         }
 
         /// <summary>

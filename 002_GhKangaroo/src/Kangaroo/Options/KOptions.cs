@@ -170,7 +170,7 @@ namespace Kangaroo.Options
 
     bool IGH_Goo.CastFrom(object source)
     {
-      return source.GetType().Equals(source.GetType());
+      return source.GetType().Equals(GetType());
     }
 
     bool IGH_Goo.CastTo<T>(out T target)
