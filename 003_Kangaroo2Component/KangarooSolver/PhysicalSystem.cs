@@ -39,8 +39,9 @@ namespace KangarooSolver
             iterations = 0; vSum = 0;
         }
 
-        /// <summary>Each goal point takes the particle whose initial position lies within tol, else a new particle.</summary>
-        public void AssignPIndex(IGoal goal, double tol)
+        /// <summary>Each goal point takes the particle whose initial position (current position when byCurrent is
+        /// true) lies within tol, else a new particle.</summary>
+        public void AssignPIndex(IGoal goal, double tol, bool byCurrent = false)
         {
             if (goal.PPos == null) return;
             var pi = new int[goal.PPos.Length];
@@ -51,7 +52,7 @@ namespace KangarooSolver
                 double bd = tol * tol;
                 for (int j = 0; j < start.Count; j++)
                 {
-                    double d = start[j].DistanceToSquared(p);
+                    double d = (byCurrent ? pos[j] : start[j]).DistanceToSquared(p);
                     if (d < bd || d == 0 && best < 0) { best = j; bd = d; }
                 }
                 if (best < 0) { best = start.Count; AddParticle(p, 1); }

@@ -55,7 +55,7 @@ namespace Kangaroo2Component
 
 		protected override void RegisterInputParams(GH_InputParamManager pManager)
 		{
-			pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.list);
+			pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.tree);
 			pManager[0].Optional = true;
 			pManager.AddPointParameter("Points", "Points", "Initial particle positions (only needed when giving Goals by index)", GH_ParamAccess.list);
 			pManager[1].Optional = true;
@@ -120,7 +120,7 @@ namespace Kangaroo2Component
 			{
 				// Runs after the particles are rebuilt so new or reset goals match against the
 				// current list.
-				if (g.PIndex == null) PS.AssignPIndex(g, Threshold);
+				if (g.PIndex == null) PS.AssignPIndex(g, Threshold, MergePoints);
 			}
 
 			// A reset or restart returns particles to their initial positions and halts iteration

@@ -51,7 +51,7 @@ using KangarooSolver;
 			
 			protected override void RegisterInputParams(GH_Component.GH_InputParamManager pManager)
 			{
-				pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.list);
+				pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.tree);
 				pManager[0].Optional = true;
 				
 				pManager.AddBooleanParameter("Reset", "Reset", "Hard Reset (completely rebuild the particle list and indexing)", GH_ParamAccess.item, false);

@@ -36,7 +36,7 @@ namespace Kangaroo2Component
 			protected override void RegisterInputParams(GH_Component.GH_InputParamManager pManager)
 			{
 				
-				pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.list);
+				pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.tree);
 				pManager[0].Optional = true;
 
 				pManager.AddNumberParameter("Threshold", "Threshold", "Stop when average movement is less than this (default is 1e-10)", GH_ParamAccess.item, 1e-10);

@@ -43,7 +43,7 @@ using KangarooSolver;
 			protected override void RegisterInputParams(GH_Component.GH_InputParamManager pManager)
 			{
 				
-				pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.list);
+				pManager.AddGenericParameter("GoalObjects", "GoalObjects", "GoalObjects", GH_ParamAccess.tree);
 				pManager[0].Optional = true;
 				
 				pManager.AddNumberParameter("Tolerance", "Tolerance", "Points closer than this distance will be combined into a single particle", GH_ParamAccess.item, 0.01);

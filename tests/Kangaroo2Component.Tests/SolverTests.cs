@@ -141,23 +141,28 @@ public class SolverTests
         Near(v[1], P(1, 0, 1), 1e-9);
     }
 
-    [Fact]
-    public void Job10_Solver_RunsUntilConverged_OnThresholdReset_OTree()
+    /// <summary>ClampLength goals on two branches: two lines on {0}, one on {1}.</summary>
+    static ClampLengthComponent TwoBranchClamp()
     {
         var clamp = new ClampLengthComponent();
         var lines = (Param_Curve)clamp.Params.Input[0];
         lines.PersistentData.Append(new GH_Curve(C(0, 0, 5, 0)), new GH_Path(0));
         lines.PersistentData.Append(new GH_Curve(C(5, 0, 5, 5)), new GH_Path(0));
         lines.PersistentData.Append(new GH_Curve(C(0, 6, 5, 6)), new GH_Path(1));
-        Set(clamp, 2, 2.0);
+        return Set(clamp, 2, 2.0);
+    }
+
+    [Fact]
+    public void Job10_Solver_RunsUntilConverged_OnThresholdReset_OTree()
+    {
         var s = new KangarooGH3();
-        GH_Document doc = Doc(s, clamp);
-        Assert.Equal("Running", s.Message);
+        GH_Document doc = Doc(s, TwoBranchClamp());
+        Assert.Equal("Running|1", s.Message + "|" + string.Join(",", Out(s, 0)));
         Assert.True(doc.RunScheduledSolutions(100000) > 1);
         Assert.Equal("Converged", s.Message);
-        Assert.Equal(5, s.Params.Output[1].VolatileData.get_Branch(0).Count);
+        Assert.Equal(5, V(s).Count);
         var o = s.Params.Output[2].VolatileData;
-        Assert.Equal(2, o.PathCount);
+        Assert.Equal("2|1", o.get_Branch(0).Count + "|" + o.get_Branch(1).Count);
         Assert.All(o.get_Branch(0).Cast<GH_Line>(), l => Assert.True(l.Value.From.Y < 5.5 && Math.Abs(l.Value.Length - 2) < 1e-3));
         Assert.All(o.get_Branch(1).Cast<GH_Line>(), l => Assert.Equal(6, l.Value.From.Y, 9));
 
@@ -192,6 +197,20 @@ public class SolverTests
         s.OnPingDocument().NewSolution(false);
         Near(V(s)[0], P(0, 0), 1e-12);
         Assert.Equal(new Point3d[] { P(0, 0), P(2, 0) }, Out(s, 1).Single());
+    }
+
+    [Fact]
+    public void Job11b_HiddenSolver_AddCurrentJoinsNewGoalsToMovedParticles()
+    {
+        var h = Set(Set(Set(new KangarooGH(), 1, P(10, 4), P(10, 0), P(7, 7, 7)), 4, false), 7, true);
+        GH_Document doc = Doc(h, Pair<ClampLengthComponent>(C(10, 4, 10, 0), 0.0, 2.0));
+        doc.RunScheduledSolutions(100000);
+        Near(V(h)[0], P(10, 3));
+        var co = Pair<CoincidentComponent>(P(10, 3), P(13, 3));
+        doc.AddObject(co, false);
+        h.Params.Input[0].AddSource(co.Params.Output[0]);
+        doc.NewSolution(false);
+        Assert.Equal(4, V(h).Count);
     }
 
     [Fact]
@@ -277,6 +296,16 @@ public class SolverTests
             s.OnPingDocument().NewSolution(false);
             s.OnPingDocument().RunScheduledSolutions(100000);
             Near(V(s)[1], P(1, 0), 1e-6);
+        }
+    }
+
+    [Fact]
+    public void Rule_EverySolverTakesItsGoalTreeWhole()
+    {
+        foreach (GH_Component s in new GH_Component[] { new KangarooGH(), new KangarooGH2(), new KangarooBounce(), new KangarooZombie(), Set(new StepSolver(), 5, true) })
+        {
+            Doc(s, TwoBranchClamp());
+            Assert.Equal(s.GetType().Name + "|5|3", s.GetType().Name + "|" + V(s).Count + "|" + Out(s, s.Params.Output.Count - 1).Count);
         }
     }
 

@@ -203,10 +203,10 @@ namespace gallaLio.Tests
             string fab = home + "FabTools.dll";
             File.Copy(Gha, fab);
             var tabs = OpenEditor().Controls.OfType<GH_Ribbon>().Single().Tabs;
-            for (int i = 0; i < 12; i++) tabs.Add(new GH_RibbonTab(i == 2 ? "FabTools" : "Tab" + i));
+            tabs.Add(new GH_RibbonTab("FabTools"));
             LoadAndWait(fab);
             Until(() => tabs[9].NameFull == "FabTools");
-            Assert.Equal(12, tabs.Count);
+            Assert.Equal("Transform|Display", tabs[8].NameFull + "|" + tabs[10].NameFull);
         }
 
         [Fact]
