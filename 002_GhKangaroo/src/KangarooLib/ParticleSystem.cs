@@ -134,7 +134,7 @@ namespace KangarooLib
             bool impact = false;
             for (int s = 0; s < sub; s++)
             {
-                double[] z0 = (double[])P[2].Clone();
+                double[] z0 = floor ? (double[])P[2].Clone() : null;
                 if (scheme == 0)
                 {
                     double[][] d0 = Deriv(P), y = new double[6][];
@@ -419,8 +419,9 @@ namespace KangarooLib
         /// <summary>
         /// The floor z = 0: a particle below it is put on it; the normal speed of one that arrived from
         /// above (z0, its height before the sub-step) is reflected with the restitution and dropped
-        /// under the settle speed, and one that was already on it is held there; its tangential speed stops when static
-        /// friction holds it, else loses the kinetic friction share, and keeps the tumble fraction.
+        /// under the settle speed, and one that was already on it is held there; its tangential
+        /// speed stops when static friction holds it, else loses the kinetic friction share, and keeps
+        /// the tumble fraction.
         /// Returns whether a particle hit the floor faster than the settle speed.
         /// </summary>
         bool Floor(double sf, double kf, double[] z0)
