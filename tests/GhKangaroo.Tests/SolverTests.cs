@@ -193,7 +193,8 @@ namespace GhKangaroo.Tests
             var d = new GH_Document();
             var o = KH.Add(d, new KangarooOptions());
             KH.Set(o, 2, 4); KH.Set(o, 3, true); KH.Set(o, 11, 2);
-            var k = KH.Kangaroo(d, new[] { KH.Spring(d, new Point3d(0, 0, 1), new Point3d(0, 0, -1), 3) }, new Point3d(0, 0, 1));
+            var s = KH.Spring(d, new Point3d(0, 0, 1), new Point3d(0, 0, -1), 3);
+            var k = KH.Kangaroo(d, new[] { s }, new Point3d(0, 0, 1));
             k.Params.Input[2].AddSource(o.Params.Output[0]);
             KH.Run(d, k, 40);
             var opt = (KOptions)KH.Out(o, 0)[0];
@@ -203,6 +204,11 @@ namespace GhKangaroo.Tests
             Assert.Equal(0, KH.Particles(k)[1].Z, 6);
             KH.Set(o, 2, 10); KH.Set(o, 11, 0);
             KH.Run(d, k, 40);
+            Assert.Equal(0, KH.Particles(k)[1].Z, 6);
+            Assert.Equal(0, ((GH_Number)KH.Out(k, 4)[0]).Value, 6);
+            // Pressed onto the floor from above, it comes to rest rather than bouncing ever higher.
+            KH.Set(s, 0, new LineCurve(new Point3d(0, 0, 1), new Point3d(0, 0, 0.5)));
+            KH.Run(d, k, 300);
             Assert.Equal(0, KH.Particles(k)[1].Z, 6);
             Assert.Equal(0, ((GH_Number)KH.Out(k, 4)[0]).Value, 6);
 

@@ -134,7 +134,7 @@ namespace KangarooLib
             bool impact = false;
             for (int s = 0; s < sub; s++)
             {
-                double[] z0 = floor ? (double[])P[2].Clone() : null;
+                double[] z0 = floor ? (double[])P[2].Clone() : null, w0 = floor ? (double[])P[5].Clone() : null;
                 if (scheme == 0)
                 {
                     double[][] d0 = Deriv(P), y = new double[6][];
@@ -186,7 +186,7 @@ namespace KangarooLib
                         for (int i = 0; i < n; i++) P[c][i] += dt / 6 * (k1[c][i] + 2 * k2[c][i] + 2 * k3[c][i] + k4[c][i]);
                 }
                 Constrain(dt);
-                if (floor) impact |= Floor(sf, kf, z0);
+                if (floor) impact |= Floor(sf, kf, z0, w0, dt);
                 Hold();
             }
 
@@ -417,14 +417,15 @@ namespace KangarooLib
         }
 
         /// <summary>
-        /// The floor z = 0: a particle below it is put on it; the normal speed of one that arrived from
-        /// above (z0, its height before the sub-step) is reflected with the restitution and dropped
-        /// under the settle speed, and one that was already on it is held there; its tangential
-        /// speed stops when static friction holds it, else loses the kinetic friction share, and keeps
-        /// the tumble fraction.
+        /// The floor z = 0: a particle below it is put on it. One that arrived from above (z0 and w0, its
+        /// height and normal speed before the sub-step of length dt) reached the floor with the speed
+        /// that the sub-step's mean acceleration gives at z = 0; that speed is reflected with the
+        /// restitution and dropped under the settle speed, and one that was already on it is held
+        /// there; its tangential speed stops when static friction holds it, else loses the kinetic
+        /// friction share, and keeps the tumble fraction.
         /// Returns whether a particle hit the floor faster than the settle speed.
         /// </summary>
-        bool Floor(double sf, double kf, double[] z0)
+        bool Floor(double sf, double kf, double[] z0, double[] w0, double dt)
         {
             double[][] P = m_particles;
             bool impact = false;
@@ -434,8 +435,9 @@ namespace KangarooLib
                 P[2][i] = 0;
                 double vz = P[5][i];
                 if (vz >= 0) continue;
-                impact |= z0[i] > 0 && -vz > m_settle;
-                double vn = z0[i] > 0 ? -vz * m_restitution : 0;
+                double hit = z0[i] > 0 ? Math.Sqrt(Math.Max(0, w0[i] * w0[i] - 2 * (vz - w0[i]) / dt * z0[i])) : 0;
+                impact |= hit > m_settle;
+                double vn = hit * m_restitution;
                 if (vn < m_settle) vn = 0;
                 double dv = vn - vz, t = Math.Sqrt(P[3][i] * P[3][i] + P[4][i] * P[4][i]);
                 double keep = t <= sf * dv ? 0 : (t - kf * dv) / t;
