@@ -63,10 +63,13 @@ public class SolverTests
     [Fact]
     public void Job02_AnchorXYZ_HoldsFixedAxesOnly()
     {
-        GH_Component anchor = Set(Set(new AnchorXYZComponent(), 0, P(0, 0)), 1, true);
-        List<Point3d> v = V(Run(new KangarooGH3(), anchor, Pair<CoincidentComponent>(P(0, 0), P(4, 4))));
-        Near(v[0], P(0, 2));
-        Near(v[1], P(0, 2));
+        foreach (object[] points in new[] { new object[] { P(0, 0) }, new object[] { null, P(0, 0) } })
+        {
+            GH_Component anchor = Set(Set(new AnchorXYZComponent(), 0, points), 1, true);
+            List<Point3d> v = V(Run(new KangarooGH3(), anchor, Pair<CoincidentComponent>(P(0, 0), P(4, 4))));
+            Near(v[0], P(0, 2));
+            Near(v[1], P(0, 2));
+        }
     }
 
     [Fact]
@@ -74,6 +77,8 @@ public class SolverTests
     {
         Line a = Ln(0, 0, 2, 0), b = Ln(0, 1, 2, 3);
         List<Line> r = Lines(Run(new KangarooGH3(), Pair<AngleComponent>(a, b, Math.PI / 2)));
+        Assert.Equal(90, Deg(r[0], r[1]), 3);
+        r = Lines(Run(new KangarooGH3(), Pair<AngleComponent>(new object[] { null, a }, b, Math.PI / 2)));
         Assert.Equal(90, Deg(r[0], r[1]), 3);
         var s = Run(new KangarooGH3(), Pair<AngleComponent>(a, b), Pair<CoincidentComponent>(P(2, 3), P(0, 5)));
         List<Line> l = Lines(s);
@@ -85,8 +90,11 @@ public class SolverTests
     public void Job04_AngleSnap_ToNearestMultiple()
     {
         double r = 70 * Math.PI / 180;
-        var s = Run(new KangarooGH3(), Pair<AngleSnapComponent>(Ln(0, 0, 2, 0), new Line(P(0, 1), P(0, 1) + new Vector3d(Math.Cos(r), Math.Sin(r), 0))));
-        Assert.Equal(90, Deg(Lines(s)[0], Lines(s)[1]), 3);
+        foreach (object first in new object[] { Ln(0, 0, 2, 0), new object[] { null, Ln(0, 0, 2, 0) } })
+        {
+            var s = Run(new KangarooGH3(), Pair<AngleSnapComponent>(first, new Line(P(0, 1), P(0, 1) + new Vector3d(Math.Cos(r), Math.Sin(r), 0))));
+            Assert.Equal(90, Deg(Lines(s)[0], Lines(s)[1]), 3);
+        }
     }
 
     [Fact]
@@ -115,6 +123,8 @@ public class SolverTests
         Assert.Equal(45, Deg(l[0], l[1]), 3);
         Assert.Equal(60, Deg(l[2], l[3]), 6);
         Near(l[3].To, P(Math.Cos(q), 6 + Math.Sin(q)), 1e-9);
+        l = Lines(Run(new KangarooGH3(), Pair<ClampAngleComponent>(new object[] { null, Ln(0, 0, 2, 0) }, new Line(P(0, 1), P(Math.Cos(r), 1 + Math.Sin(r))))));
+        Assert.Equal(45, Deg(l[0], l[1]), 3);
     }
 
     [Fact]
@@ -122,15 +132,25 @@ public class SolverTests
     {
         var c = Set(Set(Set(new ClampLengthComponent(), 0, C(0, 0, 5, 0), C(0, 3, 1, 3), C(0, 6, 1, 6)), 1, 0.0, 0.5, 2.0), 2, 2.0, 3.0, 3.0);
         Assert.Equal(new[] { 2.0, 1.0, 2.0 }, Lines(Run(new KangarooGH3(), c)).Select(l => Math.Round(l.Length, 4)));
+        c = Set(Set(new ClampLengthComponent(), 0, null, C(0, 0, 5, 0)), 2, 2.0);
+        Assert.Equal(new[] { 2.0 }, Lines(Run(new KangarooGH3(), c)).Select(l => Math.Round(l.Length, 4)));
     }
 
     [Fact]
     public void Job08_CoLinear_PointsEndOnOneLine()
     {
-        List<Point3d> v = V(Run(new KangarooGH3(), Set(new CoLinearComponent(), 0, P(0, 0), P(1, 1), P(2, -1), P(3, 0.5))));
-        Vector3d d = v[3] - v[0];
-        Assert.True(d.Length > 1);
-        foreach (Point3d p in v) Assert.True(Vector3d.CrossProduct(p - v[0], d).Length < 1e-4);
+        Point3d[] points = { P(0, 0), P(1, 1), P(2, -1), P(3, 0.5) };
+        var emptyFirstList = new CoLinearComponent();
+        var tree = ((Param_Point)emptyFirstList.Params.Input[0]).PersistentData;
+        tree.EnsurePath(new GH_Path(0));
+        tree.AppendRange(points.Select(p => new GH_Point(p)), new GH_Path(1));
+        foreach (GH_Component c in new GH_Component[] { Set(new CoLinearComponent(), 0, points), emptyFirstList })
+        {
+            List<Point3d> v = V(Run(new KangarooGH3(), c));
+            Vector3d d = v[3] - v[0];
+            Assert.True(d.Length > 1);
+            foreach (Point3d p in v) Assert.True(Vector3d.CrossProduct(p - v[0], d).Length < 1e-4);
+        }
     }
 
     [Fact]
@@ -156,7 +176,9 @@ public class SolverTests
     public void Job10_Solver_RunsUntilConverged_OnThresholdReset_OTree()
     {
         var s = new KangarooGH3();
-        GH_Document doc = Doc(s, TwoBranchClamp());
+        var failedGoal = new Param_GenericObject();
+        failedGoal.PersistentData.Append(null, new GH_Path(0));
+        GH_Document doc = Doc(s, TwoBranchClamp(), failedGoal);
         Assert.Equal("Running|1", s.Message + "|" + string.Join(",", Out(s, 0)));
         Assert.True(doc.RunScheduledSolutions(100000) > 1);
         Assert.Equal("Converged", s.Message);

@@ -64,7 +64,7 @@ namespace Kangaroo2Component.GoalComponents
                         GoalList.Clear();
                     }
                 }
-                if (GoalList.Count < it + 1)
+                while (GoalList.Count < it + 1)
                 {
                     GoalList.Add(new AnchorXYZ(P, X, Y, Z, S));
                 }

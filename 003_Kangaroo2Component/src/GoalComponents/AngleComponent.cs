@@ -71,7 +71,7 @@ namespace Kangaroo2Component.GoalComponents
                         Angles.Clear();
                     }
                 }
-                if (Angles.Count < it + 1)
+                while (Angles.Count < it + 1)
                 {
                     Angles.Add(new Angle(LA, LB, RestA, S));
                 }

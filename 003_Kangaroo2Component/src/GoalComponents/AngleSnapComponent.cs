@@ -67,7 +67,7 @@ namespace Kangaroo2Component.GoalComponents
                         AngleSnaps.Clear();
                     }
                 }
-                if (AngleSnaps.Count < it + 1)
+                while (AngleSnaps.Count < it + 1)
                 {
                     AngleSnaps.Add(new AngleMultiple(LA, LB, F, S));
                 }

@@ -70,7 +70,7 @@ namespace Kangaroo2Component.GoalComponents
                         Angles.Clear();
                     }
                 }
-                if (Angles.Count < it + 1)
+                while (Angles.Count < it + 1)
                 {
                     Angles.Add(new ClampAngle(LA, LB, U, L, S));
                 }

@@ -61,7 +61,7 @@ namespace Kangaroo2Component.GoalComponents
                 Point3d A = Li.PointAtStart;
                 Point3d B = Li.PointAtEnd;
                 int it = DA.Iteration;
-                if (Clamps.Count < it + 1)
+                while (Clamps.Count < it + 1)
                 {
                     Clamps.Add(new ClampLength(A, B, U, L, S));
                 }

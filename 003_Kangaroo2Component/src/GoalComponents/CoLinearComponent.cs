@@ -58,7 +58,7 @@ namespace Kangaroo2Component.GoalComponents
                         CoLinears.Clear();
                     }
                 }
-                if (CoLinears.Count < it + 1)
+                while (CoLinears.Count < it + 1)
                 {
                     CoLinears.Add(new CoLinear(P, S));
                 }
