@@ -90,6 +90,17 @@ namespace GhKangaroo.Tests
             d.NewSolution(false);
             Assert.Contains("check item 1", k.RuntimeMessages(GH_RuntimeMessageLevel.Error).Single());
             Assert.Empty(KH.Out(k, 2));
+
+            // A remesh force on the spring's points resets without error.
+            var mesh = new Mesh();
+            mesh.Vertices.Add(O); mesh.Vertices.Add(X2); mesh.Vertices.Add(new Point3d(0, 2, 0));
+            mesh.Faces.AddFace(0, 1, 2);
+            var remesh = KH.Add(d, new Param_GenericObject());
+            remesh.SetPersistentData(Activator.CreateInstance(typeof(KangarooA).Assembly.GetType("Kangaroo.NodeClass.KReMesh"), mesh, 1.0));
+            k.Params.Input[0].RemoveSource(wrong); k.Params.Input[0].AddSource(remesh);
+            KH.Run(d, k, 1);
+            Assert.Empty(k.RuntimeMessages(GH_RuntimeMessageLevel.Error));
+            Assert.Equal(2, KH.Particles(k).Count);
         }
 
         static void Click(Form f, string text)

@@ -2218,6 +2218,8 @@ namespace GhKangaroo
                     // A duplicate of the mesh is stored, so later edits to the input mesh do not
                     // reach the stored copy.
                     m_psystem.m_ReMeshMesh.Add(ReMeshIn[i].ReMeshMesh.DuplicateMesh());
+                    List<int> temp = new List<int>();
+                    m_psystem.m_ReMeshVertices.Add(temp);
                     for (int j = 0; j < forceLocations.Count; j++)
                     {
                         for (int k = 0; k < ReMeshIn[i].ReMeshMesh.Vertices.Count; k++)

@@ -20,9 +20,11 @@ namespace Kangaroo.NodeClass
     {
         bool IGH_Goo.CastFrom(object source)
         {
-            // Accepts only a source of this goo's own type (leaving this instance unchanged), so
-            // the host reports any other input as a failed conversion.
-            return source.GetType().Equals(GetType());
+            // Accepts only a source of this goo's own type and copies its fields into this
+            // instance, so the host reports any other input (or none) as a failed conversion.
+            if (source == null || !source.GetType().Equals(GetType())) return false;
+            foreach (System.Reflection.FieldInfo f in GetType().GetFields()) f.SetValue(this, f.GetValue(source));
+            return true;
         }
 
         /// <summary>

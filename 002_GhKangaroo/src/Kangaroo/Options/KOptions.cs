@@ -170,7 +170,9 @@ namespace Kangaroo.Options
 
     bool IGH_Goo.CastFrom(object source)
     {
-      return source.GetType().Equals(GetType());
+      if (source == null || !source.GetType().Equals(GetType())) return false;
+      foreach (System.Reflection.FieldInfo f in GetType().GetFields()) f.SetValue(this, f.GetValue(source));
+      return true;
     }
 
     bool IGH_Goo.CastTo<T>(out T target)
