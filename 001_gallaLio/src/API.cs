@@ -111,7 +111,8 @@ namespace gallaLio
 
         private static void Completed(object sender, AsyncCompletedEventArgs e)
         {
-            Debug.Out("File downloaded");
+            if (e.Error != null || e.Cancelled) Debug.Out("File download failed: " + (e.Cancelled ? "cancelled" : e.Error.Message));
+            else Debug.Out("File downloaded");
         }
 
         private static void ProgressChanged(object sender, DownloadProgressChangedEventArgs e)

@@ -66,8 +66,8 @@ namespace gallaLio
             string[] versions = getVersions(type, productName);
             if (versions.Length < 1) return string.Empty;
 
-            // Sort Array
-            Array.Sort(versions);
+            // Sort Array by version number (1.10 after 1.9); folder names that are no version numbers come first, by name
+            versions = versions.OrderBy(v => Version.TryParse(Path.GetFileName(v), out Version number) ? number : new Version()).ThenBy(v => v).ToArray();
 
             string latest = Path.GetFileName(versions[versions.Length - 1]);
             return latest;
@@ -357,6 +357,7 @@ namespace gallaLio
             catch (System.Exception e)
             {
                 string errorMsg = e.ToString();
+                Debug.Out("Extracting " + filePath + " failed: " + errorMsg);
 
                 return false;
             }
@@ -403,14 +404,16 @@ namespace gallaLio
 
             if (uos.Length < 1) return false;
 
-            Grasshopper.Instances.DocumentEditor.SuspendLayout();
+            // the editor belongs to the UI thread
+            var editor = Grasshopper.Instances.DocumentEditor;
+            if (editor.InvokeRequired) editor.Invoke(new MethodInvoker(editor.SuspendLayout)); else editor.SuspendLayout();
 
             foreach (string uoo in uos)
             {
                 activationPath = uoDir + "\\" + Path.GetFileName(uoo);
                 File.Copy(uoo, activationPath, true);
             }
-            Grasshopper.Instances.DocumentEditor.ResumeLayout(true);
+            if (editor.InvokeRequired) editor.Invoke(new Action<bool>(editor.ResumeLayout), true); else editor.ResumeLayout(true);
 
             return true;
         }
@@ -431,7 +434,7 @@ namespace gallaLio
             MoveDirectory(installPath, activationPath);
 
             // Load
-            string[] rhps = getRHP(rhpDir);
+            string[] rhps = getRHP(activationPath);
             if (rhps.Length < 1) return false;
 
             foreach (string rhp in rhps)
@@ -458,12 +461,14 @@ namespace gallaLio
                     RegistryKey plugKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\\McNeel\\Rhinoceros\\5.0x64\\Plug-ins", true);
 
                     // Delete if exists
-                    if (plugKey.OpenSubKey(pluginGuid.ToString()) != null) plugKey.DeleteSubKeyTree(pluginGuid.ToString());
+                    using (RegistryKey oldKey = plugKey.OpenSubKey(pluginGuid.ToString())) if (oldKey != null) plugKey.DeleteSubKeyTree(pluginGuid.ToString());
 
                     // Write new info
                     var subkey = plugKey.CreateSubKey(pluginGuid.ToString());
                     subkey.SetValue("Name", pluginName);
                     subkey.SetValue("FileName", rhp);
+                    subkey.Close();
+                    plugKey.Close();
                 }
 
                 catch (System.Exception e)

@@ -221,6 +221,9 @@ namespace gallaLio
                 }
             }
 
+            // the ribbon and the editor belong to the UI thread: move the tab there
+            if (Instances.DocumentEditor.InvokeRequired) { Instances.DocumentEditor.Invoke(new DoWorkEventHandler(positionTab), sender, e); return; }
+
             GH_Ribbon ribbon = getRib();
             GH_DocumentEditor editor = Grasshopper.Instances.DocumentEditor;
 

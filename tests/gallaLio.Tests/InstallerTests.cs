@@ -46,7 +46,7 @@ namespace gallaLio.Tests
         static void Until(Func<bool> done)
         {
             var start = DateTime.Now;
-            while (!done()) { Assert.True((DateTime.Now - start).TotalSeconds < 60, "timed out"); Thread.Sleep(50); }
+            while (!done()) { Assert.True((DateTime.Now - start).TotalSeconds < 60, "timed out"); Application.DoEvents(); Thread.Sleep(50); }
         }
 
         static int ClosingHandlers()
@@ -55,8 +55,14 @@ namespace gallaLio.Tests
             return d == null ? 0 : d.GetInvocationList().Length;
         }
 
-        // The host opens its editor from its UI thread (this one, which thereby gets the window's synchronization context).
-        static GH_DocumentEditor OpenEditor() { return Instances.DocumentEditor = new GH_DocumentEditor(); }
+        // The host opens its editor window from its UI thread (this one, which thereby gets the window's synchronization context)
+        // and pumps its messages while it waits (Until).
+        static GH_DocumentEditor OpenEditor()
+        {
+            var editor = new GH_DocumentEditor();
+            IntPtr window = editor.Handle;
+            return Instances.DocumentEditor = editor;
+        }
 
         // Loads the plug-in file as the host does; waits until its background update check has hooked the cache clearing.
         static bool LoadAndWait(string file)
@@ -202,11 +208,22 @@ namespace gallaLio.Tests
         {
             string fab = home + "FabTools.dll";
             File.Copy(Gha, fab);
-            var tabs = OpenEditor().Controls.OfType<GH_Ribbon>().Single().Tabs;
+            GH_DocumentEditor editor = OpenEditor();
+            int resizedOn = 0;
+            editor.SizeChanged += delegate { resizedOn = Thread.CurrentThread.ManagedThreadId; };
+            var tabs = editor.Controls.OfType<GH_Ribbon>().Single().Tabs;
             tabs.Add(new GH_RibbonTab("FabTools"));
-            LoadAndWait(fab);
-            Until(() => tabs[9].NameFull == "FabTools");
+            // as under a debugger: touching the editor's window from another thread throws
+            Control.CheckForIllegalCrossThreadCalls = true;
+            try
+            {
+                LoadAndWait(fab);
+                Until(() => tabs[9].NameFull == "FabTools");
+            }
+            finally { Control.CheckForIllegalCrossThreadCalls = false; }
             Assert.Equal("Transform|Display", tabs[8].NameFull + "|" + tabs[10].NameFull);
+            // the tab was moved and the editor resized on the editor's thread
+            Assert.Equal(Thread.CurrentThread.ManagedThreadId, resizedOn);
         }
 
         [Fact]
@@ -272,6 +289,9 @@ namespace gallaLio.Tests
             Directory.CreateDirectory(Helpers.objectsDir + "gallaLio\\1.0.0");
             Directory.CreateDirectory(Helpers.objectsDir + "gallaLio\\0.9.0");
             Assert.Equal("1.0.0", Helpers.getLatest(Helpers.Dir.GHUSER, "gallaLio"));
+            Directory.CreateDirectory(Helpers.objectsDir + "gallaLio\\1.9");
+            Directory.CreateDirectory(Helpers.objectsDir + "gallaLio\\1.10");
+            Assert.Equal("1.10", Helpers.getLatest(Helpers.Dir.GHUSER, "gallaLio"));
         }
 
         [Fact]
