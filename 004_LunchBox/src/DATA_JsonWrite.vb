@@ -75,7 +75,7 @@ Public Class DATA_JsonWrite
             DA.SetData(0, xmlString)
 
         Catch ex As Exception
-
+            AddRuntimeMessage(GH_RuntimeMessageLevel.Error, ex.Message)
         End Try
 
 

@@ -84,7 +84,7 @@ Public Class DATA_XMLReadByTag
             DA.SetDataList(1, _innerXmlList)
 
         Catch ex As Exception
-
+            AddRuntimeMessage(GH_RuntimeMessageLevel.Error, ex.Message)
         End Try
 
 

@@ -40,6 +40,11 @@ Public Class MATH_PlatoDodec
         ' radius of 10.
         DA.GetData(0, pln)
         DA.GetData(1, rad)
+        ' A zero radius puts every point at the centre, and no solid can be built from them.
+        If rad = 0 Then
+            AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Radius must not be zero.")
+            Return
+        End If
 
         'VARIABLES
         Dim phi As Double = 0.19099

@@ -95,10 +95,11 @@ Public Class WF_ExcelReadNew
 
         'IF ACTIVE
         If readExcel = True Then
+            'INIT CLASS
+            Dim clsExcelUtils As New clsExcelUtils
+
             'EXECUTE
             Try
-                'INIT CLASS
-                Dim clsExcelUtils As New clsExcelUtils
                 Dim clsDataSetUtils As New clsGrasshopperDatasetUtils
 
                 'OPEN WORKBOOK
@@ -127,6 +128,12 @@ Public Class WF_ExcelReadNew
                 ' The full exception text, including the stack trace, goes to the Exceptions
                 ' output.
                 DA.SetData(0, ex.ToString)
+
+                'CLOSE THE EXCEL INSTANCE THAT WAS STARTED BEFORE THE FAILURE
+                If clsExcelUtils._appXL IsNot Nothing Then
+                    clsExcelUtils._appXL.Workbooks.Close()
+                    clsExcelUtils._appXL.Quit()
+                End If
             End Try
 
         End If

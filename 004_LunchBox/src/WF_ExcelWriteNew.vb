@@ -140,6 +140,12 @@ Public Class WF_ExcelWriteNew
                 ' An exception from opening, writing, saving or closing replaces the status
                 ' message with the full exception text.
                 DA.SetData(0, ex.ToString)
+
+                'CLOSE THE EXCEL INSTANCE THAT WAS STARTED BEFORE THE FAILURE
+                If clsExcelUtils._appXL IsNot Nothing Then
+                    clsExcelUtils._appXL.Workbooks.Close()
+                    clsExcelUtils._appXL.Quit()
+                End If
             End Try
 
         End If

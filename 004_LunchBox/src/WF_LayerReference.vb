@@ -100,7 +100,7 @@ Public Class WF_LayerReference
 
                         'Use array to define objects on layer
                         If rhinoObjs Is Nothing Then
-                            Return
+                            Continue For
                         End If
 
                         'Loop through all objects on layer
@@ -150,7 +150,7 @@ Public Class WF_LayerReference
 
             Catch ex As Exception
 
-                Print(ex.ToString) 'For Errors
+                AddRuntimeMessage(GH_RuntimeMessageLevel.Error, ex.Message) 'For Errors
 
             End Try
         End If

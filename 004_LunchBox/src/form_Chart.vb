@@ -78,7 +78,7 @@ Public Class form_Chart
                 MessageBox.Show("File saved to " & _fileLoc)
             End If
         Catch ex As Exception
-
+            MessageBox.Show("File not saved: " & ex.Message)
         End Try
     End Sub
 

@@ -52,6 +52,7 @@ Public Class WorkflowTests
         Dim c = Solve(New LunchBox.DATA_JsonWrite(), True, target, ds)
         Assert.Equal(ds.GetXml(), Out(c, 0).Single())
         Assert.Equal("1", Xml.Linq.XDocument.Load(target).Root.Element("T").Element("a").Value)
+        Assert.Equal(GH_RuntimeMessageLevel.Error, Solve(New LunchBox.DATA_JsonWrite(), True, "", ds).RuntimeMessageLevel)
     End Sub
 
     <Fact> Sub ReadXmlByTag()
@@ -60,7 +61,7 @@ Public Class WorkflowTests
         Assert.Equal({"{0}x<b>y</b>|z"}, Tree(c, 1))
         Dim bad = Solve(New LunchBox.DATA_XMLReadByTag(), "<r><a>", "a")
         Assert.Empty(Tree(bad, 0))
-        Assert.Equal(GH_RuntimeMessageLevel.Blank, bad.RuntimeMessageLevel)
+        Assert.Equal(GH_RuntimeMessageLevel.Error, bad.RuntimeMessageLevel)
     End Sub
 
     <Fact> Sub ExcelReader()
