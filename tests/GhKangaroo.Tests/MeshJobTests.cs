@@ -94,6 +94,8 @@ namespace GhKangaroo.Tests
             g.Faces.SetFace(1, 4, 1, 2, 5);
             MeshFace f = One<Mesh>(Run(new MeshDirections(), g), 0).Faces[1];
             Assert.Equal(new[] { 1, 2, 5, 4 }, new[] { f.A, f.B, f.C, f.D });
+            MeshFace t = One<Mesh>(Run(new MeshDirections(), Tris(P(0, 0), P(1, 0), P(1, 1), P(0, 1))), 0).Faces[1];
+            Assert.Equal(new[] { 2, 3, 0, 0 }, new[] { t.A, t.B, t.C, t.D });
         }
 
         [Fact]
@@ -260,6 +262,9 @@ namespace GhKangaroo.Tests
             Assert.Equal(4, bound.Length);
             Assert.NotEqual(free, bound);
             Assert.All(bound, v => Assert.False(double.IsNaN(v.X) || double.IsInfinity(v.X)));
+            Vector3d[] onRing = MeshPhysics.TangentIncircles(RhinoSupport.ToPlanktonMesh(kite), 0.1, new PolylineCurve(new[] { P(0, 0), P(2, 0), P(3, 3), P(0, 1), P(0, 0) }));
+            Near(P(0, 0), (Point3d)onRing.Aggregate((x, y) => x + y));
+            Assert.Contains(onRing, v => v.Length > 1e-6);
         }
     }
 }

@@ -40,6 +40,12 @@ namespace GhKangaroo.Tests
             Assert.Equal(12, naked.Count(b => b));
             Assert.All(r.Vertices.Where((v, i) => naked[i]), v => Assert.True(v.X % 1 == 0 && v.Y % 1 == 0));
 
+            Mesh two = Grid(3, 3), turned = new Mesh();
+            foreach (int x in new[] { 1, 2 }) { two.Vertices[4 + x] = new Point3f(x, 1.2f, 0); two.Vertices[8 + x] = new Point3f(x, 1.8f, 0); }
+            turned.Vertices.AddVertices(two.Vertices);
+            foreach (int f in new[] { 2, 1, 0, 8, 7, 6, 5, 4, 3 }) turned.Faces.AddFace(two.Faces[f]);
+            Assert.Equal(14, Pass(turned, 1.2).Vertices.Count);
+
             var thin = new Mesh();
             foreach (var p in new[] { new Point3d(-1, 0, 0), new Point3d(1, 0, 0), new Point3d(0, 0.3, 0), new Point3d(0, -0.3, 0) }) thin.Vertices.Add(p);
             thin.Faces.AddFace(0, 1, 2); thin.Faces.AddFace(1, 0, 3);

@@ -39,7 +39,7 @@ namespace GhKangaroo
         {
             Mesh M = new Mesh();
 
-            if (DA.GetData(0, ref M))
+            if (DA.GetData(0, ref M) && M.Faces.Count > 0)
             {
                 int[] A = new int[M.Faces.Count];
                 bool[] S = new bool[M.Faces.Count];

@@ -29,7 +29,10 @@ namespace GhKangaroo
         protected override void SolveInstance(IGH_DataAccess DA)
         {
             Mesh meshRh = null;
-            DA.GetData(0, ref meshRh);
+            if (!DA.GetData(0, ref meshRh))
+            {
+                return;
+            }
             // Merging identical vertices and welding every crease (angle π) makes neighbouring
             // faces share vertex indices, which the corner comparison below depends on.
             meshRh.UnifyNormals();
@@ -47,8 +50,12 @@ namespace GhKangaroo
             bool[] flags2 = new bool[meshRh.Faces.Count];
 
             meshRhSorted.Faces.AddFaces(meshRh.Faces);
-            // The walk starts from face 0, and that face's orientation becomes the reference.
-            flags[0] = true;
+            // The walk starts from face 0, and that face's orientation becomes the reference; a mesh
+            // with no faces is returned as it is.
+            if (flags.Length > 0)
+            {
+                flags[0] = true;
+            }
 
             // ii counts the faces reached. jj caps the passes at the face count, so a mesh in
             // disconnected pieces still ends.
@@ -93,10 +100,11 @@ namespace GhKangaroo
                         }
 
                         // When exactly one corner matches, the neighbour is turned by one
-                        // position. It is rebuilt from meshRh's unrotated face.
+                        // position. It is rebuilt from meshRh's unrotated face; a triangle turns
+                        // as (B, C, A, A), so it stays a triangle.
                         if (nmatch == 1)
                         {
-                            meshRhSorted.Faces.SetFace(getFace, meshRh.Faces[getFace].B, meshRh.Faces[getFace].C, meshRh.Faces[getFace].D, meshRh.Faces[getFace].A);
+                            meshRhSorted.Faces.SetFace(getFace, meshRh.Faces[getFace].B, meshRh.Faces[getFace].C, meshRh.Faces[getFace].IsTriangle ? meshRh.Faces[getFace].A : meshRh.Faces[getFace].D, meshRh.Faces[getFace].A);
                         }
                         flags[getFace] = true;
                         ii += 1;

@@ -38,8 +38,8 @@ namespace GhKangaroo
             Point3d P = new Point3d();
             double d = 0;
 
-            DA.GetData(0, ref M1);
-            DA.GetData(1, ref M2);
+            if (!DA.GetData(0, ref M1) || !DA.GetData(1, ref M2))
+                return;
             DA.GetData(2, ref P);
             DA.GetData(3, ref d);
 

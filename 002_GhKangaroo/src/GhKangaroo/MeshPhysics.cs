@@ -233,8 +233,8 @@ namespace GhKangaroo
                     Point3d CP_E = Boundary.PointAt(dummydouble);
 
                     // The distance to the closest point on the curve acts as the missing edge on
-                    // the boundary side; a vertex lying on the curve gives length zero and an
-                    // infinite scale.
+                    // the boundary side; a vertex lying on the curve gives length zero and no
+                    // direction, so it gets no push along that distance.
                     Vector3d vCP_S = (CP_S - StartPoint);
                     Vector3d vCP_E = (CP_E - EndPoint);
 
@@ -245,8 +245,8 @@ namespace GhKangaroo
                     double _PreviousOffset = (a - average) * Strength;
                     double _nextOffset = (c - average) * Strength;
 
-                    double overEdges1 = 1.0 / vCP_S.Length;
-                    double overEdges2 = 1.0 / vCP_E.Length;
+                    double overEdges1 = vCP_S.Length > 0 ? 1.0 / vCP_S.Length : 0;
+                    double overEdges2 = vCP_E.Length > 0 ? 1.0 / vCP_E.Length : 0;
                     double overEdges3 = 1.0 / EdgeLengths[_LeftNext];
                     double overEdges4 = 1.0 / EdgeLengths[_LeftPrevious];
 
@@ -274,8 +274,8 @@ namespace GhKangaroo
                     double topOffset3 = Strength * (vCP_S.Length + vCP_E.Length - 0.5 * av3);
 
                     double overEdges5 = 1.0 / EdgeLengths[he / 2];
-                    double overEdges6 = 1.0 / vCP_S.Length;
-                    double overEdges7 = 1.0 / vCP_E.Length;
+                    double overEdges6 = vCP_S.Length > 0 ? 1.0 / vCP_S.Length : 0;
+                    double overEdges7 = vCP_E.Length > 0 ? 1.0 / vCP_E.Length : 0;
 
 
                     // internal edge

@@ -152,7 +152,9 @@ namespace GhKangaroo
                 int j;
                 int[] connFace;
 
-                for (j = 0; j < len; j++)
+                // The loop runs from the last edge down: a collapse removes edges and moves later
+                // ones down to lower numbers, which a forward loop would skip.
+                for (j = len - 1; j >= 0; j--)
                 {
                     //Collapse
                     connFace = M.TopologyEdges.GetConnectedFaces(j);
@@ -175,7 +177,10 @@ namespace GhKangaroo
                             {
                                 if (!np[M.TopologyVertices.MeshVertexIndices(M.TopologyEdges.GetTopologyVertices(j).J)[0]])
                                 {
-                                    M.TopologyEdges.CollapseEdge(j);
+                                    if (M.TopologyEdges.CollapseEdge(j))
+                                    {
+                                        j = Math.Min(j, M.TopologyEdges.Count);
+                                    }
                                 }
                             }
                         }

@@ -51,7 +51,10 @@ namespace GhKangaroo
     protected override void SolveInstance(IGH_DataAccess DA)
     {
       Mesh M = null;
-      DA.GetData(0, ref M);
+      if (!DA.GetData(0, ref M))
+      {
+        return;
+      }
       double Angle = 0;
       DA.GetData(1, ref Angle);
       double Scale = 0;
