@@ -240,14 +240,12 @@ namespace gallaLio
 
         static private string[] getFilesByExtension(string dir, string extension)
         {
-            List<string> vReturnValue = new List<string>();
-            string[] ReturnValue;
+            List<string> files = new List<string>();
 
             foreach (string file in Directory.GetFiles(dir, "*." + extension, SearchOption.AllDirectories))
-                vReturnValue.Add(file);
+                files.Add(file);
 
-            ReturnValue = vReturnValue.ToArray();
-            return ReturnValue;
+            return files.ToArray();
         }
 
         static internal bool uninstallOldFabTools()
