@@ -529,9 +529,8 @@ namespace gallaLio
 
             foreach (string installerDir in installers)
             {
-                var productName = installerDir;
-                string sourceInstaller = productName;
-                string targetInstaller = objectsDir + Path.GetFileName(productName); // {productDir}\objectsDir\{productName}
+                string sourceInstaller = installerDir;
+                string targetInstaller = objectsDir + Path.GetFileName(installerDir); // {productDir}\objectsDir\{productName}
 
                 // this installer doesn't exist yet, this is unexpected
                 if (!Directory.Exists(targetInstaller)) continue;
