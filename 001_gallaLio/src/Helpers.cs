@@ -446,7 +446,7 @@ namespace gallaLio
 
                     // Plugin ID
                     IEnumerable<GuidAttribute> attributes = currentPlugin.GetCustomAttributes(false).OfType<GuidAttribute>();
-                    string pluginName = currentPlugin.GetName().Name.ToString();
+                    string pluginName = currentPlugin.GetName().Name;
                     Guid pluginGuid = Guid.Empty;
                     if (attributes.Any() && attributes.First() != null) Guid.TryParse(attributes.First().Value, out pluginGuid);
 
