@@ -106,9 +106,9 @@ namespace GhKangaroo
             pManager[1].Optional = true;
             // Persistent default options are added so input 2 always yields a settings object,
             // even when nothing is connected.
-            var innit = new Kangaroo.Options.KOptionsParam();
-            innit.AddPersistentData(new Kangaroo.Options.KOptions());
-            pManager.AddParameter(innit, "Settings", "Settings", "Global Simulation Settings", GH_ParamAccess.item);
+            var settingsParam = new Kangaroo.Options.KOptionsParam();
+            settingsParam.AddPersistentData(new Kangaroo.Options.KOptions());
+            pManager.AddParameter(settingsParam, "Settings", "Settings", "Global Simulation Settings", GH_ParamAccess.item);
             pManager.AddGenericParameter("Geometry", "Geometry", "Geometry to transform", GH_ParamAccess.tree);
             pManager[3].Optional = true;
             pManager.AddBooleanParameter("SimulationReset", "SimulationReset", "True to input the setup, False to run the simulation", GH_ParamAccess.item, true);
