@@ -1294,8 +1294,8 @@ namespace GhKangaroo
                     m_psystem.m_RB_Z.Add(forceLocations.Count - 1);
 
 
-                    List<Vector3d> innit_rel = new List<Vector3d>();
-                    List<int> innit_att = new List<int>();
+                    List<Vector3d> relativeVerts = new List<Vector3d>();
+                    List<int> attachedIndices = new List<int>();
                     for (int k = 0; k < RBIn[i].Verts.Count; k++)
                     {
                         Point3d vert = RBIn[i].Verts[k];
@@ -1303,20 +1303,20 @@ namespace GhKangaroo
                         // onto world XY.
                         Transform transform = Transform.PlaneToPlane(RBIn[i].BodyFrame, Plane.WorldXY);
                         vert.Transform(transform);
-                        innit_rel.Add((Vector3d)vert);
+                        relativeVerts.Add((Vector3d)vert);
 
                         //add point forces for rigid body
                         for (int j = 0; j < forceLocations.Count; j++)
                         {   //if close point is found, add closest points index to bending solver 
                             if (OrthoClose(RBIn[i].Verts[k], forceLocations[j], tol))
                             {
-                                innit_att.Add(j);
+                                attachedIndices.Add(j);
                                 break;
                             }
                         }
                     }
-                    m_psystem.m_RB_relative.Add(innit_rel);
-                    m_psystem.m_RB_attached.Add(innit_att);
+                    m_psystem.m_RB_relative.Add(relativeVerts);
+                    m_psystem.m_RB_attached.Add(attachedIndices);
                 }
                 #endregion
                 #region translation lock
@@ -2336,17 +2336,17 @@ namespace GhKangaroo
                             m_psystem.m_GS_Centre.Add(j);
                         }
                     }
-                    List<int> innitN = new List<int>();
+                    List<int> neighbours = new List<int>();
                     for (int k = 0; k < GSIn[i].Neighbours.Count; k++)
                     {
                
                         for (int j = 0; j < forceLocations.Count; j++)
                         {
                             if(OrthoClose(GSIn[i].Neighbours[k], forceLocations[j], tol))
-                            innitN.Add(j);
+                            neighbours.Add(j);
                         }
                     }
-                    m_psystem.m_GS_Neighbours.Add(innitN);
+                    m_psystem.m_GS_Neighbours.Add(neighbours);
                 }
                 #endregion
                 #region fair
@@ -2587,14 +2587,14 @@ namespace GhKangaroo
                         {
                             if (branch[b] is GH_Point)
                             {
-                                GH_Point innit = (GH_Point)branch[b];
-                                positionList.Add(innit.Value);
+                                GH_Point ghPoint = (GH_Point)branch[b];
+                                positionList.Add(ghPoint.Value);
                             }
                             else if (branch[b] is GH_Line)
                             {
-                                GH_Line innit = (GH_Line)branch[b];
-                                positionList.Add(innit.Value.From);
-                                positionList.Add(innit.Value.To);
+                                GH_Line ghLine = (GH_Line)branch[b];
+                                positionList.Add(ghLine.Value.From);
+                                positionList.Add(ghLine.Value.To);
                             }
                             else if (branch[b] is GH_Curve)
                             {
@@ -2624,16 +2624,16 @@ namespace GhKangaroo
                             }
                             else if (branch[b] is GH_Mesh)
                             {
-                                GH_Mesh innit = (GH_Mesh)branch[b];
-                                for (int j = 0; j < innit.Value.Vertices.Count; j++)
+                                GH_Mesh ghMesh = (GH_Mesh)branch[b];
+                                for (int j = 0; j < ghMesh.Value.Vertices.Count; j++)
                                 {
-                                    positionList.Add(new Point3d(innit.Value.Vertices[j]));
+                                    positionList.Add(new Point3d(ghMesh.Value.Vertices[j]));
                                 }
                             }
                             else if (branch[b] is GH_Vector)
                             {
-                                GH_Vector innit = (GH_Vector)branch[b];
-                                positionList.Add(new Point3d(innit.Value));
+                                GH_Vector ghVector = (GH_Vector)branch[b];
+                                positionList.Add(new Point3d(ghVector.Value));
                             }
                             else { AddRuntimeMessage(GH_RuntimeMessageLevel.Error, "Geometry type not yet supported"); return; }
                         } 
@@ -3214,9 +3214,9 @@ namespace GhKangaroo
 
                                     for (int k = 0; k < pl.Count; k++)
                                     {
-                                        Point3d innit = new Point3d(m_psystem.m_particles[0][m_psystem.m_loc_index[c]], m_psystem.m_particles[1][m_psystem.m_loc_index[c]],
+                                        Point3d vertex = new Point3d(m_psystem.m_particles[0][m_psystem.m_loc_index[c]], m_psystem.m_particles[1][m_psystem.m_loc_index[c]],
                                                                         m_psystem.m_particles[2][m_psystem.m_loc_index[c]]);
-                                        pl[k] = innit;
+                                        pl[k] = vertex;
                                         c++;
                                     }
                                     PolylineCurve ncv = new PolylineCurve(pl);
@@ -3258,9 +3258,9 @@ namespace GhKangaroo
 
                                 for (int k = 0; k < outMesh.Vertices.Count; k++)
                                 {
-                                    Point3f innit = new Point3f((float)m_psystem.m_particles[0][m_psystem.m_loc_index[c]], (float)m_psystem.m_particles[1][m_psystem.m_loc_index[c]],
+                                    Point3f vertex = new Point3f((float)m_psystem.m_particles[0][m_psystem.m_loc_index[c]], (float)m_psystem.m_particles[1][m_psystem.m_loc_index[c]],
                                                     (float)m_psystem.m_particles[2][m_psystem.m_loc_index[c]]);
-                                    outMesh.Vertices[k] = innit;
+                                    outMesh.Vertices[k] = vertex;
                                     c++;
                                 }
                                 // Both face and vertex normals are recomputed after the vertices
