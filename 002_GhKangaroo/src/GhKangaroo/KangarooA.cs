@@ -998,10 +998,9 @@ namespace GhKangaroo
 
 
 
-                    // Young's modulus and Poisson's ratio are read into these names. D1 and D2
-                    // below are built from them.
-                    double lame1 = TetIn[i].Young;
-                    double lame2 = TetIn[i].Poiss;
+                    // D1 and D2 below are built from Young's modulus and Poisson's ratio.
+                    double young = TetIn[i].Young;
+                    double poisson = TetIn[i].Poiss;
 
                     Vector3d[] EM = new Vector3d[3];
                     EM[0] = new Vector3d(TetIn[i].V1 - TetIn[i].V0);
@@ -1042,8 +1041,8 @@ namespace GhKangaroo
 
                     // With E = 1 and nu = 0.25, D1 = 0.25 / (1.25 * 0.5) = 0.4 and D2 = 1 / 1.25 =
                     // 0.8. When nu is 0.5, the D1 denominator is zero.
-                    double D1 = lame1 * lame2 / ((1.0 + lame2) * (1 - 2 * lame2));
-                    double D2 = lame1 / (1.0 + lame2);
+                    double D1 = young * poisson / ((1.0 + poisson) * (1 - 2 * poisson));
+                    double D2 = young / (1.0 + poisson);
 
                     double[, , ,] D = new double[3, 3, 3, 3];
 
@@ -1113,8 +1112,8 @@ namespace GhKangaroo
                         forceLocations.Add(TriIn[i].V2);
                         m_psystem.m_Tri_V2.Add(forceLocations.Count - 1);//else add current point index 
                     }
-                    double lame1 = TriIn[i].Young;
-                    double lame2 = TriIn[i].Poiss;
+                    double young = TriIn[i].Young;
+                    double poisson = TriIn[i].Poiss;
 
                     Vector3d[] EM = new Vector3d[2];
                     EM[0] = new Vector3d(TriIn[i].V1 - TriIn[i].V0);
@@ -1151,8 +1150,8 @@ namespace GhKangaroo
                         }
                     }
 
-                    double D1 = lame1 * lame2 / ((1.0 + lame2) * (1 - 2 * lame2));
-                    double D2 = lame1 / (1.0 + lame2);
+                    double D1 = young * poisson / ((1.0 + poisson) * (1 - 2 * poisson));
+                    double D2 = young / (1.0 + poisson);
 
                     double[, , ,] D = new double[2, 2, 2, 2];
 
