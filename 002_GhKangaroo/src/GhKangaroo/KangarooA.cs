@@ -167,7 +167,7 @@ namespace GhKangaroo
             DA.GetData(4, ref reset);
             // The geometry is copied with a shallow duplicate so that a simulating solve can
             // replace items in clonetree's branches without touching the input tree.
-            clonetree = (GH_Structure<IGH_Goo>)geometry.ShallowDuplicate();
+            clonetree = geometry.ShallowDuplicate();
             
             //LISTS FOR INPUTS
             List<KSpring> SpringsIn = new List<KSpring>();
@@ -3219,8 +3219,7 @@ namespace GhKangaroo
                                         c++;
                                     }
                                     PolylineCurve ncv = new PolylineCurve(pl);
-                                    Curve ncv1 = ncv;
-                                    GH_Curve temp = new GH_Curve(ncv1);
+                                    GH_Curve temp = new GH_Curve(ncv);
                                     branch[j] = temp;
                                 }
                                 else
