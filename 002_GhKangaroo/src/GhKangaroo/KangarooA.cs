@@ -2547,19 +2547,19 @@ namespace GhKangaroo
                     m_psystem.m_PL_Ucutoff.Add(PointLIn[i].UpperCutoff);
                     m_psystem.m_PL_Offset.Add(PointLIn[i].Offset);
 
-                    List<int> F = new List<int>();
+                    List<int> pullPts = new List<int>();
                     for (int j = 0; j < PointLIn[i].PullPts.Count; j++)
                     {
                         for (int k = 0; k < forceLocations.Count; k++)
                         {
                             if (OrthoClose(PointLIn[i].PullPts[j], forceLocations[k], tol))
                             {
-                                F.Add(k);
+                                pullPts.Add(k);
                                 break;
                             }
                         }
                     }
-                    m_psystem.m_PL_Pts.Add(F);
+                    m_psystem.m_PL_Pts.Add(pullPts);
                     for (int k = 0; k < forceLocations.Count; k++)
                     {
                         if (OrthoClose(PointLIn[i].Start, forceLocations[k], tol))
@@ -3164,7 +3164,7 @@ namespace GhKangaroo
                         return;
                 }
 
-                int tempp_count = particles_out[0].Length;
+                int particleCount = particles_out[0].Length;
                 
                 //update loc for specifically add points
                 int c = 0;
@@ -3277,7 +3277,7 @@ namespace GhKangaroo
 
                 // Every particle is output, including anchor-spring and XYZ-anchor particles that
                 // no geometry refers to.
-                for (int i = 0; i < tempp_count; i++)
+                for (int i = 0; i < particleCount; i++)
                 {
                     tempPoints.Add(new Point3d(particles_out[0][i], particles_out[1][i], particles_out[2][i]));
                 }
