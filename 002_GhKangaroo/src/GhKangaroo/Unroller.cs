@@ -56,12 +56,12 @@ namespace GhKangaroo
             for (int i = 0; i < totalM.Faces.Count; i++)
             {
                 int[] edgeIndeces = totalM.TopologyEdges.GetEdgesForFace(i);
-                int manifoldEdgeCount = 0;
+                int nakedEdgeCount = 0;
 
-                if (totalM.TopologyEdges.GetConnectedFaces(edgeIndeces[0]).Length == 1) { manifoldEdgeCount++; }
-                if (totalM.TopologyEdges.GetConnectedFaces(edgeIndeces[1]).Length == 1) { manifoldEdgeCount++; }
-                if (totalM.TopologyEdges.GetConnectedFaces(edgeIndeces[2]).Length == 1) { manifoldEdgeCount++; }
-                if (manifoldEdgeCount == 2)
+                if (totalM.TopologyEdges.GetConnectedFaces(edgeIndeces[0]).Length == 1) { nakedEdgeCount++; }
+                if (totalM.TopologyEdges.GetConnectedFaces(edgeIndeces[1]).Length == 1) { nakedEdgeCount++; }
+                if (totalM.TopologyEdges.GetConnectedFaces(edgeIndeces[2]).Length == 1) { nakedEdgeCount++; }
+                if (nakedEdgeCount == 2)
                 {
                     startFace = i;
                     doneFaces[i] = true;
