@@ -62,11 +62,11 @@ namespace Kangaroo.Utility
                 if (mynewlist.Count > 0)
                     break;
             }
-            bool notmatched = false;
+            bool matched = false;
             // Invalid curves never enter the output, but their end points are still read.
             for (int i = 0; i <= lines.Count - 1; i++)
             {
-                notmatched = false;
+                matched = false;
                 Point3d mylnstart = new Point3d();
                 Point3d mylnend = new Point3d();
                 mylnstart = lines[i].PointAtStart;
@@ -80,10 +80,10 @@ namespace Kangaroo.Utility
                     if ((OrthoClose(newlnstart, mylnstart, tolerance) && OrthoClose(newlnend, mylnend, tolerance))
                         || (OrthoClose(newlnend, mylnstart, tolerance) && OrthoClose(newlnstart, mylnend, tolerance)))
                     {
-                        notmatched = true;
+                        matched = true;
                     }
                 }
-                if (notmatched == false & lines[i].IsValid)
+                if (matched == false & lines[i].IsValid)
                 {
                     mynewlist.Add(lines[i]);
                 }
@@ -206,14 +206,13 @@ namespace Kangaroo.Utility
         }
 
         /// <summary>
-        /// Keeps the points the set accepts as it walks the input; the name aside, no sorting
-        /// happens.
+        /// Keeps the points the set accepts as it walks the input; no sorting happens.
         /// </summary>
         public static List<Point3d> RemoveDupPts3(List<Point3d> points, double t)
         {
             HashSet<Point3d> hashset = new HashSet<Point3d>(points, new PointEqualityComparer(t));
-            List<Point3d> sortedpts = hashset.ToList();
-            return sortedpts;
+            List<Point3d> uniquepts = hashset.ToList();
+            return uniquepts;
         }
 
 
