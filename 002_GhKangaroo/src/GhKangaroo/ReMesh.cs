@@ -197,7 +197,7 @@ namespace GhKangaroo
                 int k, l, m, n;
                 int[] connF, hFvertICS, cFvertICS;
                 IndexPair hEdge;
-                int val1, val2;
+                int opposite1, opposite2;
                 int[] vertIs;
                 double angle, angle2;
 
@@ -225,14 +225,14 @@ namespace GhKangaroo
                                 // of the shared edge is the one opposite the edge.
                                 if (hFvertICS[m] != hEdge.I && hFvertICS[m] != hEdge.J)
                                 {
-                                    val1 = hFvertICS[m];
-                                    vertIs = M.TopologyVertices.MeshVertexIndices(val1);
+                                    opposite1 = hFvertICS[m];
+                                    vertIs = M.TopologyVertices.MeshVertexIndices(opposite1);
                                     P22 = pts[vertIs[0]]; //DEBUG
                                 }
                                 if (cFvertICS[m] != hEdge.I && cFvertICS[m] != hEdge.J)
                                 {
-                                    val2 = cFvertICS[m];
-                                    vertIs = M.TopologyVertices.MeshVertexIndices(val2);
+                                    opposite2 = cFvertICS[m];
+                                    vertIs = M.TopologyVertices.MeshVertexIndices(opposite2);
                                     n = vertIs[0];
                                     P33 = pts[n]; //DEBUG
                                 }
@@ -268,7 +268,7 @@ namespace GhKangaroo
 
                 np = M.GetNakedEdgePointStatus(); //regular, locked condition check
 
-                int p, ix;
+                int p, valence;
                 int[] cVertI;
                 Point3d avg;
                 int num;
@@ -278,7 +278,7 @@ namespace GhKangaroo
                 for (p = 0; p < M.Vertices.Count; p++)
                 {
                     
-                    ix = M.Vertices.GetConnectedVertices(p).Length;
+                    valence = M.Vertices.GetConnectedVertices(p).Length;
                     cVertI = M.Vertices.GetConnectedVertices(p);
                     avg = new Point3d();
 
@@ -288,12 +288,12 @@ namespace GhKangaroo
                     }
                     // Example: neighbours at (0,0,0) and (2,0,0) give an average of (1,0,0). A
                     // vertex with no neighbours divides by zero here.
-                    avg *= (1.0 / ix);
+                    avg *= (1.0 / valence);
 
                     shift[p] += avg - M.Vertices[p];
 
                     shiftV = new Vector3d();
-                    shiftV = (-1.0 / ix) * (avg - M.Vertices[p]);
+                    shiftV = (-1.0 / valence) * (avg - M.Vertices[p]);
 
                     for (int q = 0; q < cVertI.Length; q++)
                     {
