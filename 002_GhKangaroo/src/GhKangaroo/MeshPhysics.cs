@@ -125,7 +125,7 @@ namespace GhKangaroo
 
             // Number of HalfEdges in original mesh, Number of Edges in Network graph
 
-            int HalfEdgeCount = (int)P.Halfedges.Count;
+            int HalfEdgeCount = P.Halfedges.Count;
             int EdgeCount = HalfEdgeCount / 2;
             Vector3d[] Edges = new Vector3d[EdgeCount];
 
