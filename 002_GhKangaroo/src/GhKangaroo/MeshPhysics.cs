@@ -226,11 +226,11 @@ namespace GhKangaroo
                     StartPoint = P.Vertices[StartVertex].ToPoint3d();
                     EndPoint = P.Vertices[EndVertex].ToPoint3d();
 
-                    double dummydouble;
-                    Boundary.ClosestPoint(StartPoint, out dummydouble);
-                    Point3d CP_S = Boundary.PointAt(dummydouble);
-                    Boundary.ClosestPoint(EndPoint, out dummydouble);
-                    Point3d CP_E = Boundary.PointAt(dummydouble);
+                    double t;
+                    Boundary.ClosestPoint(StartPoint, out t);
+                    Point3d CP_S = Boundary.PointAt(t);
+                    Boundary.ClosestPoint(EndPoint, out t);
+                    Point3d CP_E = Boundary.PointAt(t);
 
                     // The distance to the closest point on the curve acts as the missing edge on
                     // the boundary side; a vertex lying on the curve gives length zero and no
