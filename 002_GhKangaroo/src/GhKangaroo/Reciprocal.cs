@@ -81,13 +81,13 @@ namespace GhKangaroo
         Point3d left = RhinoSupport.ToPoint3d(mesh.Vertices[vertexLeft]);
         Point3d right = RhinoSupport.ToPoint3d(mesh.Vertices[vertexRight]);
 
-        Vector3d StartEnd = new Vector3d(left - start);
-        Vector3d EndStart = new Vector3d(right - end);
-        Vector3d StartEndd = new Vector3d(end - start);
+        Vector3d StartLeft = new Vector3d(left - start);
+        Vector3d EndRight = new Vector3d(right - end);
+        Vector3d StartEnd = new Vector3d(end - start);
         // The cross-product order is swapped on the second side so that both normals point to the
         // same side of the surface.
-        Vector3d FaceNormal1 = new Vector3d(Vector3d.CrossProduct(StartEndd, StartEnd));
-        Vector3d FaceNormal2 = new Vector3d(Vector3d.CrossProduct(EndStart, StartEndd));
+        Vector3d FaceNormal1 = new Vector3d(Vector3d.CrossProduct(StartEnd, StartLeft));
+        Vector3d FaceNormal2 = new Vector3d(Vector3d.CrossProduct(EndRight, StartEnd));
 
         // A boundary edge has no face on one side; copying the other normal keeps the axis from
         // mixing in a point that isn't on a face.
