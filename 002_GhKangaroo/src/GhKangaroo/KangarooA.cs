@@ -1119,8 +1119,8 @@ namespace GhKangaroo
                     EM[0] = new Vector3d(TriIn[i].V1 - TriIn[i].V0);
                     EM[1] = new Vector3d(TriIn[i].V2 - TriIn[i].V0);
 
-                    double detInv_0 = 1 / EM[0].Length;
-                    double detInv_1 = 1 / EM[1].Length;
+                    double invLength0 = 1 / EM[0].Length;
+                    double invLength1 = 1 / EM[1].Length;
 
                     //calc wedges
                     Vector3d[] WM = new Vector3d[2];
@@ -1128,12 +1128,12 @@ namespace GhKangaroo
                     // times the edge over the squared length). It is then unitized and scaled by
                     // 1/length to give the in-plane dual direction. Degenerate or parallel edges
                     // leave a zero vector.
-                    Vector3d WM_0 = EM[0] - detInv_1 * detInv_1 * EM[0] * EM[1] * EM[1];
-                    Vector3d WM_1 = EM[1] - detInv_0 * detInv_0 * EM[1] * EM[0] * EM[0];
+                    Vector3d WM_0 = EM[0] - invLength1 * invLength1 * EM[0] * EM[1] * EM[1];
+                    Vector3d WM_1 = EM[1] - invLength0 * invLength0 * EM[1] * EM[0] * EM[0];
                     WM_0.Unitize();
                     WM_1.Unitize();
-                    WM[0] = WM_0 * detInv_0;
-                    WM[1] = WM_1 * detInv_1;
+                    WM[0] = WM_0 * invLength0;
+                    WM[1] = WM_1 * invLength1;
 
                     //calc 
                     double[,] G = new double[2, 2];
