@@ -78,7 +78,7 @@ namespace Kangaroo2Component
 		protected override void SolveInstance(IGH_DataAccess DA)
 		{
 			bool Restart = false, Reset = false, Parallel = false;
-			double Threshold = 0;
+			double Tol = 0;
 			bool MergePoints = false;
 			var Goals = new List<IGoal>();
 
@@ -92,10 +92,10 @@ namespace Kangaroo2Component
 			DA.GetData(2, ref Reset);
 			DA.GetData(3, ref Restart);
 			DA.GetData(4, ref Parallel);
-			// Input 5 (Threshold) goes into KE and input 6 (Tolerance) into the local Threshold,
+			// Input 5 (Threshold) goes into KE and input 6 (Tolerance) into Tol,
 			// which is the merge distance used for index assignment.
 			DA.GetData(5, ref KE);
-			DA.GetData(6, ref Threshold);
+			DA.GetData(6, ref Tol);
 			DA.GetData(7, ref MergePoints);
 			DA.GetData(8, ref Running);
 
@@ -120,7 +120,7 @@ namespace Kangaroo2Component
 			{
 				// Runs after the particles are rebuilt so new or reset goals match against the
 				// current list.
-				if (g.PIndex == null) PS.AssignPIndex(g, Threshold, MergePoints);
+				if (g.PIndex == null) PS.AssignPIndex(g, Tol, MergePoints);
 			}
 
 			// A reset or restart returns particles to their initial positions and halts iteration
