@@ -79,7 +79,7 @@ namespace Kangaroo2Component
 		{
 			bool Restart = false, Reset = false, Parallel = false;
 			double Tol = 0;
-			bool MergePoints = false;
+			bool AddCurrent = false;
 			var Goals = new List<IGoal>();
 
 			// Every goal input must wrap an IGoal; any other item makes the cast throw.
@@ -96,7 +96,7 @@ namespace Kangaroo2Component
 			// which is the merge distance used for index assignment.
 			DA.GetData(5, ref KE);
 			DA.GetData(6, ref Tol);
-			DA.GetData(7, ref MergePoints);
+			DA.GetData(7, ref AddCurrent);
 			DA.GetData(8, ref Running);
 
 			if (Reset)
@@ -120,7 +120,7 @@ namespace Kangaroo2Component
 			{
 				// Runs after the particles are rebuilt so new or reset goals match against the
 				// current list.
-				if (g.PIndex == null) PS.AssignPIndex(g, Tol, MergePoints);
+				if (g.PIndex == null) PS.AssignPIndex(g, Tol, AddCurrent);
 			}
 
 			// A reset or restart returns particles to their initial positions and halts iteration
