@@ -68,7 +68,7 @@ using KangarooSolver;
 				bool Mom = false;
 				double dmp = 0;
 				int its = 0;
-				bool Reset = false;
+				bool Animate = false;
 				
 				List<IGoal> GoalList = new List<IGoal>();
 				
@@ -83,13 +83,13 @@ using KangarooSolver;
 				DA.GetData<bool>(2, ref Mom);
 				DA.GetData<double>(3, ref dmp);
 				DA.GetData<int>(4, ref its);
-				// The Animate value goes into Reset. False rebuilds the system; true advances it.
-				DA.GetData<bool>(5, ref Reset);
+				// Animate false rebuilds the system; true advances it.
+				DA.GetData<bool>(5, ref Animate);
 				
 
 				// While Animate is false, particles are rebuilt on every solution, so the output
 				// stays at the starting geometry.
-				if(!Reset)
+				if(!Animate)
 				{
 					foreach(IGoal G in GoalList)
 					{
@@ -117,7 +117,7 @@ using KangarooSolver;
 				
 
 				// Steps only when there are goals and Animate is true.
-				if(GoalList.Count > 0 & Reset)
+				if(GoalList.Count > 0 & Animate)
 				{
 					if(Mom)
 					{
