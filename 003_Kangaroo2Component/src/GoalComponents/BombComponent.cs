@@ -42,16 +42,16 @@ namespace Kangaroo2Component.GoalComponents
         protected override void SolveInstance(IGH_DataAccess DA)
         {
             Point3d L = new Point3d();
-            List<Point3d> CC = new List<Point3d>();
+            List<Point3d> Points = new List<Point3d>();
             int T = 0;
             double S = 0;
             bool R = false;
             // Location is optional with no default, so without it nothing is output. The Reset
             // value itself is never passed to Bomb.
-            if (DA.GetData(0, ref L) && DA.GetDataList(1, CC) && DA.GetData(2, ref T) && DA.GetData(3, ref S) && DA.GetData(4, ref R))
+            if (DA.GetData(0, ref L) && DA.GetDataList(1, Points) && DA.GetData(2, ref T) && DA.GetData(3, ref S) && DA.GetData(4, ref R))
             {
                 // T is the detonation iteration (default 100) and S the strength (default 5).
-                DA.SetData(0, new Bomb(L, CC, T, S));
+                DA.SetData(0, new Bomb(L, Points, T, S));
             }
         }
         protected override System.Drawing.Bitmap Icon
