@@ -173,7 +173,7 @@ using KangarooSolver;
                         // path, so a branch can hold more items than it had goals.
                         if (branchList[b] is Array)
                         {
-                            foreach (object obj in ((Array)branchList[b]).Cast<object>())
+                            foreach (object obj in (Array)branchList[b])
                             {
                                 gh_tree.Append(GH_Convert.ToGoo(obj), p);
                             }
