@@ -75,7 +75,7 @@ Public Class PANEL_HexCells
         Dim stepU As Double = 1 / _DivU
         Dim stepV As Double = 1 / _DivV
 
-        Dim uShift As Double = param
+        Dim vShift As Double = param
 
         Dim ptUL As Point3d ' Now the top left
         Dim ptUR As Point3d ' Now the bottom left
@@ -104,19 +104,19 @@ Public Class PANEL_HexCells
                         ' and 0.375 on columns 1 and 3, a bottom vertex at v 0.325 and a top
                         ' vertex at v 0.475 on column 2. A shifted row past V or below 0 falls
                         ' back to the node's own row.
-                        If j + uShift > _DivV Then
+                        If j + vShift > _DivV Then
                             ptUL = _Srf.PointAt((i - 1) * stepU, j * stepV)
                             ptListA.Add(ptUL)
                         Else
-                            ptUL = _Srf.PointAt((i - 1) * stepU, (j + uShift) * stepV)
+                            ptUL = _Srf.PointAt((i - 1) * stepU, (j + vShift) * stepV)
                             ptListA.Add(ptUL)
                         End If
 
-                        If j - uShift < 0 Then
+                        If j - vShift < 0 Then
                             ptUR = _Srf.PointAt((i - 1) * stepU, j * stepV)
                             ptListB.Add(ptUR)
                         Else
-                            ptUR = _Srf.PointAt((i - 1) * stepU, (j - uShift) * stepV)
+                            ptUR = _Srf.PointAt((i - 1) * stepU, (j - vShift) * stepV)
                             ptListB.Add(ptUR)
                         End If
 
@@ -136,14 +136,14 @@ Public Class PANEL_HexCells
                     End If
 
                     If j > 0 Then
-                        If j - (1 - uShift) < 0 Then
+                        If j - (1 - vShift) < 0 Then
                             ptV = _Srf.PointAt(i * stepU, (j - 1) * stepV)
                             ptListC.Add(ptV)
                         Else
                             ' The 1 - t offset puts this bottom vertex exactly on a side
                             ' vertex of both staggered neighbours one row down, so adjacent
                             ' cells share edges and leave no gaps.
-                            ptV = _Srf.PointAt(i * stepU, (j - (1 - uShift)) * stepV)
+                            ptV = _Srf.PointAt(i * stepU, (j - (1 - vShift)) * stepV)
                             ptListC.Add(ptV)
                         End If
                     Else
@@ -152,19 +152,19 @@ Public Class PANEL_HexCells
                     End If
 
                     If i < _DivU Then
-                        If j + uShift > _DivV Then
+                        If j + vShift > _DivV Then
                             ptDL = _Srf.PointAt((i + 1) * stepU, j * stepV)
                             ptListE.Add(ptDL)
                         Else
-                            ptDL = _Srf.PointAt((i + 1) * stepU, (j + uShift) * stepV)
+                            ptDL = _Srf.PointAt((i + 1) * stepU, (j + vShift) * stepV)
                             ptListE.Add(ptDL)
                         End If
 
-                        If j - uShift < 0 Then
+                        If j - vShift < 0 Then
                             ptDR = _Srf.PointAt((i + 1) * stepU, j * stepV)
                             ptListD.Add(ptDR)
                         Else
-                            ptDR = _Srf.PointAt((i + 1) * stepU, (j - uShift) * stepV)
+                            ptDR = _Srf.PointAt((i + 1) * stepU, (j - vShift) * stepV)
                             ptListD.Add(ptDR)
                         End If
                     Else
@@ -180,7 +180,7 @@ Public Class PANEL_HexCells
                         ' From here cenPt holds the top vertex at j + (1 - t), not the centre,
                         ' and the cell polylines use it as that vertex. The centre has already
                         ' been stored.
-                        cenPt = _Srf.PointAt(i * stepU, (j + (1 - uShift)) * stepV)
+                        cenPt = _Srf.PointAt(i * stepU, (j + (1 - vShift)) * stepV)
                         ptListF.Add(cenPt)
                     Else
                         cenPt = _Srf.PointAt(i * stepU, j * stepV)
