@@ -67,8 +67,8 @@ Public Class PANEL_SkewQuad
         _Srf.SetDomain(0, itv1)
         _Srf.SetDomain(1, itv2)
 
-        Dim ptsOne As List(Of NurbsSurface) = New List(Of NurbsSurface)
-        Dim ptsTwo As List(Of NurbsSurface) = New List(Of NurbsSurface)
+        Dim fullPanels As List(Of NurbsSurface) = New List(Of NurbsSurface)
+        Dim edgePanels As List(Of NurbsSurface) = New List(Of NurbsSurface)
 
         Dim stepU As Double = 1 / _DivU
         Dim stepV As Double = 1 / _DivV
@@ -86,8 +86,8 @@ Public Class PANEL_SkewQuad
                     Dim ptsC As Point3d = _Srf.PointAt((i + 1) * stepU, (j + 1) * stepV)
                     Dim ptsD As Point3d = _Srf.PointAt(i * stepU, (j + param) * stepV)
 
-                    Dim ptsAdd As NurbsSurface = NurbsSurface.CreateFromCorners(ptsA, ptsB, ptsC, ptsD)
-                    ptsOne.Add(ptsAdd)
+                    Dim panel As NurbsSurface = NurbsSurface.CreateFromCorners(ptsA, ptsB, ptsC, ptsD)
+                    fullPanels.Add(panel)
                     ' Handles only indexing 0 in the j direction
                 ElseIf j = 0 Then
                     ' Row 0 starts its left side at v = 0 because j - (1 - t) would fall below
@@ -97,8 +97,8 @@ Public Class PANEL_SkewQuad
                     Dim ptsCBot As Point3d = _Srf.PointAt((i + 1) * stepU, (j + 1) * stepV)
                     Dim ptsDBot As Point3d = _Srf.PointAt(i * stepU, (j + param) * stepV)
 
-                    Dim ptsBotAdd As NurbsSurface = NurbsSurface.CreateFromCorners(ptsABot, ptsBBot, ptsCBot, ptsDBot)
-                    ptsTwo.Add(ptsBotAdd)
+                    Dim botPanel As NurbsSurface = NurbsSurface.CreateFromCorners(ptsABot, ptsBBot, ptsCBot, ptsDBot)
+                    edgePanels.Add(botPanel)
                 End If
 
                 If j = _DivV - 1 And param < 1 Then
@@ -110,14 +110,14 @@ Public Class PANEL_SkewQuad
                     Dim ptsC2 As Point3d = _Srf.PointAt(i * stepU, (j + 1) * stepV)
 
                     ' The three-point overload builds a triangular surface.
-                    Dim ptsAdd2 As NurbsSurface = NurbsSurface.CreateFromCorners(ptsB2, ptsC2, ptsA2)
-                    ptsTwo.Add(ptsAdd2)
+                    Dim triPanel As NurbsSurface = NurbsSurface.CreateFromCorners(ptsB2, ptsC2, ptsA2)
+                    edgePanels.Add(triPanel)
                 End If
             Next
         Next
 
-        DA.SetDataList(0, ptsOne)
-        DA.SetDataList(1, ptsTwo)
+        DA.SetDataList(0, fullPanels)
+        DA.SetDataList(1, edgePanels)
 
     End Sub
 
