@@ -136,7 +136,7 @@ Public Class MATH_PlatoTetra
             Next
 
             '-----------------------
-            Dim pentA() As Brep = Brep.CreatePlanarBreps(Curve.CreateInterpolatedCurve({truncPoints(0), truncPoints(1), truncPoints(2), truncPoints(3), truncPoints(4), truncPoints(5), truncPoints(0)}, 1))
+            Dim hexD() As Brep = Brep.CreatePlanarBreps(Curve.CreateInterpolatedCurve({truncPoints(0), truncPoints(1), truncPoints(2), truncPoints(3), truncPoints(4), truncPoints(5), truncPoints(0)}, 1))
 
             '-----------------------
             ' Make hexagons
@@ -155,7 +155,7 @@ Public Class MATH_PlatoTetra
             Dim triD() As Brep = Brep.CreatePlanarBreps(Curve.CreateInterpolatedCurve({truncPoints(7), truncPoints(11), truncPoints(8), truncPoints(7)}, 1))
 
             ' Create new brep
-            Dim platoBrep As Brep = pentA(0)
+            Dim platoBrep As Brep = hexD(0)
 
             ' Join all the platonic faces together
             platoBrep.Join(triA(0), 0.001, False)
