@@ -71,22 +71,22 @@ Public Class MATH_PlatoCube
             ' with corner i+4 paired with corner i.
             Dim corners() As Point3d = Cube.GetCorners
             Dim cpts As New List(Of Point3d)
-            Dim Cptlist As New List(Of Surface)
+            Dim surfaceList As New List(Of Surface)
             For Each eachpoint As Point3d In corners
                 cpts.Add(Sphere.ClosestPoint(eachpoint))
             Next
-            Cptlist.Add(NurbsSurface.CreateFromCorners(cpts(0), cpts(1), cpts(5), cpts(4)))
-            Cptlist.Add(NurbsSurface.CreateFromCorners(cpts(1), cpts(2), cpts(6), cpts(5)))
-            Cptlist.Add(NurbsSurface.CreateFromCorners(cpts(2), cpts(3), cpts(7), cpts(6)))
-            Cptlist.Add(NurbsSurface.CreateFromCorners(cpts(3), cpts(0), cpts(4), cpts(7)))
-            Cptlist.Add(NurbsSurface.CreateFromCorners(cpts(0), cpts(1), cpts(2), cpts(3)))
-            Cptlist.Add(NurbsSurface.CreateFromCorners(cpts(4), cpts(5), cpts(6), cpts(7)))
-            Dim Sphere_Cube As Brep = Cptlist(0).ToBrep
-            Sphere_Cube.Join(Cptlist(1).ToBrep, 0.001, False)
-            Sphere_Cube.Join(Cptlist(2).ToBrep, 0.001, False)
-            Sphere_Cube.Join(Cptlist(3).ToBrep, 0.001, False)
-            Sphere_Cube.Join(Cptlist(4).ToBrep, 0.001, False)
-            Sphere_Cube.Join(Cptlist(5).ToBrep, 0.001, False)
+            surfaceList.Add(NurbsSurface.CreateFromCorners(cpts(0), cpts(1), cpts(5), cpts(4)))
+            surfaceList.Add(NurbsSurface.CreateFromCorners(cpts(1), cpts(2), cpts(6), cpts(5)))
+            surfaceList.Add(NurbsSurface.CreateFromCorners(cpts(2), cpts(3), cpts(7), cpts(6)))
+            surfaceList.Add(NurbsSurface.CreateFromCorners(cpts(3), cpts(0), cpts(4), cpts(7)))
+            surfaceList.Add(NurbsSurface.CreateFromCorners(cpts(0), cpts(1), cpts(2), cpts(3)))
+            surfaceList.Add(NurbsSurface.CreateFromCorners(cpts(4), cpts(5), cpts(6), cpts(7)))
+            Dim Sphere_Cube As Brep = surfaceList(0).ToBrep
+            Sphere_Cube.Join(surfaceList(1).ToBrep, 0.001, False)
+            Sphere_Cube.Join(surfaceList(2).ToBrep, 0.001, False)
+            Sphere_Cube.Join(surfaceList(3).ToBrep, 0.001, False)
+            Sphere_Cube.Join(surfaceList(4).ToBrep, 0.001, False)
+            Sphere_Cube.Join(surfaceList(5).ToBrep, 0.001, False)
             DA.SetData(0, Sphere_Cube)
         ElseIf (Trunc_Clp > 0 And Trunc_Clp < 0.5) Then
             Dim cubeedges() As Curve = Ocube.GetWireframe(-1)
