@@ -67,8 +67,6 @@ Public Class MATH_PlatoOcta
         ' Only the box's directions matter. Each face centre is projected onto the sphere, so the
         ' unit size is scaled out to the radius.
         Dim base_box As New Box(pln, unit_interval, unit_interval, unit_interval)
-        Dim brep_box As Brep
-        brep_box = base_box.ToBrep()
 
         Dim interval1 As New Interval(0, 1)
         Dim interval2 As New Interval(0, 1)
@@ -132,7 +130,6 @@ Public Class MATH_PlatoOcta
                 Dim strPt As Point3d = crv.PointAtStart
                 Dim endPt As Point3d = crv.PointAtEnd
                 Dim edge_line As New Line(strPt, endPt)
-                Dim length As Double = crv.GetLength
 
                 ' By symmetry all cut points sit at one distance from the centre. Projecting them
                 ' onto the sphere is therefore a uniform scale: faces stay planar for
@@ -190,7 +187,6 @@ Public Class MATH_PlatoOcta
                 Dim strPt As Point3d = crv.PointAtStart
                 Dim endPt As Point3d = crv.PointAtEnd
                 Dim edge_line As New Line(strPt, endPt)
-                Dim length As Double = crv.GetLength
 
                 pts_trunc.Add(sphere_base.ClosestPoint(edge_line.PointAt(0.5)))
             Next

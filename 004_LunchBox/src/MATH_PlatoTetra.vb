@@ -65,7 +65,6 @@ Public Class MATH_PlatoTetra
 
         Dim baseSphere As New Sphere(basePlane.Origin, rad)
         Dim baseBox As New Box(basePlane, itvs, itvs, itvs)
-        Dim boxBrep As Brep = baseBox.ToBrep
 
         ' Collect Box's corner points
         Dim boxPoints() As Point3d = baseBox.GetCorners()
@@ -122,7 +121,6 @@ Public Class MATH_PlatoTetra
                 ' both ends are cut: Trunc 0.4 gives half 0.2 and cuts at 20% and 80% of each
                 ' edge.
                 Dim curveLine As New Line(pA, pB)
-                Dim curveLength As Double = crv.GetLength
 
                 ' get both truncation points
                 Dim curvePt1 As Point3d = curveLine.PointAt(half)
@@ -183,7 +181,6 @@ Public Class MATH_PlatoTetra
                 Dim pA As Point3d = crv.PointAtStart
                 Dim pB As Point3d = crv.PointAtEnd
                 Dim curveLine As New Line(pA, pB)
-                Dim curveLength As Double = crv.GetLength
 
                 ' create center point
                 Dim curvePt1 As Point3d = curveLine.PointAt(0.5)
