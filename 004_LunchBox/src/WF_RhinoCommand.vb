@@ -50,9 +50,6 @@ Public Class WF_RhinoCommand
         DA.GetData(0, doCommand)
         DA.GetData(1, commandString)
 
-        'GET ACTIVE DOCUMENT
-        Dim rhinoDoc As Rhino.RhinoDoc = Rhino.RhinoDoc.ActiveDoc
-
         'SEND COMMAND ON TAP
         If doCommand = True Then
             ' The second argument makes the command echo on the command line.
