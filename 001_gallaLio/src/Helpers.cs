@@ -240,12 +240,7 @@ namespace gallaLio
 
         static private string[] getFilesByExtension(string dir, string extension)
         {
-            List<string> files = new List<string>();
-
-            foreach (string file in Directory.GetFiles(dir, "*." + extension, SearchOption.AllDirectories))
-                files.Add(file);
-
-            return files.ToArray();
+            return Directory.GetFiles(dir, "*." + extension, SearchOption.AllDirectories);
         }
 
         static internal bool uninstallOldFabTools()
