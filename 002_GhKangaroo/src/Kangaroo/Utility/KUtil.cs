@@ -211,8 +211,7 @@ namespace Kangaroo.Utility
         public static List<Point3d> RemoveDupPts3(List<Point3d> points, double t)
         {
             HashSet<Point3d> hashset = new HashSet<Point3d>(points, new PointEqualityComparer(t));
-            List<Point3d> uniquepts = hashset.ToList();
-            return uniquepts;
+            return hashset.ToList();
         }
 
 
